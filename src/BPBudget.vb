@@ -417,6 +417,14 @@ L2:
         End Get
     End Property
 
+    Private Sub ISAFObject_let_Field(ByVal pIndex As String, ByVal pValue As Object) Implements ISAFObject.let_Field
+        ISAFObject_Field(pIndex) = pValue
+    End Sub
+
+    Private Sub ISAFObject_let_Attributes(ByVal pIndex As ISAFObjectAttributeEnum, ByVal pValue As Object) Implements ISAFObject.let_Attributes
+        ISAFObject_Attributes(pIndex) = pValue
+    End Sub
+
     Private Property ISAFObject_Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Return mData.Field(pIndex)

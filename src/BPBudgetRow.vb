@@ -682,6 +682,14 @@ Public Class BPBudgetRow
     ''' A dotted index such as "BPBUDGET.ID" is supported only when writing. Reads pass the index to
     ''' mData unchanged.
     ''' </summary>
+    Private Sub let_Field(ByVal pIndex As String, ByVal pValue As Object) Implements ISAFObject.let_Field
+        Field(pIndex) = pValue
+    End Sub
+
+    Private Sub let_Attributes(ByVal pIndex As ISAFObjectAttributeEnum, ByVal pValue As Object) Implements ISAFObject.let_Attributes
+        Attributes(pIndex) = pValue
+    End Sub
+
     Private Property Field(ByVal pIndex As String) As Object Implements ISAFObject.Field
         Get
             Field = mData.Field(pIndex)

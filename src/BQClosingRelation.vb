@@ -202,45 +202,45 @@ Public Class BQClosingRelation
                     End If
 
                     If ProductionPeriodEnd < #1/1/1900# Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateMustBeSet, SStr(safStrings.str_BQC_StartAmountEDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_EnterValue, SStr(safStrings.str_BQC_StartAmountEDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     ElseIf ProductionPeriodEnd < ProductionPeriodBegin Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateLtEDate, SStr(safStrings.str_BQC_StartAmountEDate), SStr(safStrings.str_BQC_StartAmountBDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_GreaterValueNeeded, SStr(safStrings.str_BQC_StartAmountEDate), SStr(safStrings.str_BQC_StartAmountBDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     End If
                     If ProductionPeriodBegin < #1/1/1900# Then
                         ' Without a start date, the end date moves to the last day of its month.
                         ProductionPeriodEnd = Date.Parse("1/1/" & ProductionPeriodEnd.Year).AddMonths(ProductionPeriodEnd.Month).AddDays(-1)
                     ElseIf ProductionPeriodBegin < DateFixed Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateLtEDate, SStr(safStrings.str_BQC_StartAmountBDate), CStr(DateFixed)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_GreaterValueNeeded, SStr(safStrings.str_BQC_StartAmountBDate), CStr(DateFixed)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     End If
 
                     If QueryEDate < #1/1/1900# Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateMustBeSet, SStr(safStrings.str_BQC_QueryEDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_EnterValue, SStr(safStrings.str_BQC_QueryEDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     ElseIf QueryEDate < QueryBDate Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateLtEDate, SStr(safStrings.str_BQC_QueryEDate), SStr(safStrings.str_BQC_QueryBDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_GreaterValueNeeded, SStr(safStrings.str_BQC_QueryEDate), SStr(safStrings.str_BQC_QueryBDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     End If
                     If QueryBDate < #1/1/1900# Then
                         QueryEDate = Date.Parse("1/1/" & QueryEDate.Year).AddMonths(QueryEDate.Month).AddDays(-1)
                     ElseIf QueryBDate < DateFixed Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateLtEDate, SStr(safStrings.str_BQC_QueryBDate), CStr(DateFixed)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_GreaterValueNeeded, SStr(safStrings.str_BQC_QueryBDate), CStr(DateFixed)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     End If
 
                     If ProductionEDate < #1/1/1900# Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateMustBeSet, SStr(safStrings.str_BQC_ProductionEDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_EnterValue, SStr(safStrings.str_BQC_ProductionEDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     ElseIf ProductionEDate < ProductionBDate Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateLtEDate, SStr(safStrings.str_BQC_ProductionEDate), SStr(safStrings.str_BQC_ProductionBDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_GreaterValueNeeded, SStr(safStrings.str_BQC_ProductionEDate), SStr(safStrings.str_BQC_ProductionBDate)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     End If
                     If ProductionBDate < #1/1/1900# Then
                         ProductionEDate = Date.Parse("1/1/" & ProductionEDate.Year).AddMonths(ProductionEDate.Month).AddDays(-1)
                     ElseIf ProductionBDate < DateFixed Then
-                        CB.MsgBox(1001, SStr(safStrings.str_ErrBDateLtEDate, SStr(safStrings.str_BQC_ProductionBDate), CStr(DateFixed)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                        CB.MsgBox(1001, SStr(safStrings.str_BQC_GreaterValueNeeded, SStr(safStrings.str_BQC_ProductionBDate), CStr(DateFixed)), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         GoTo Exit_Handler
                     End If
 
@@ -324,7 +324,7 @@ Public Class BQClosingRelation
             v = Q.Evaluate(Q1.Field("AmountFormula"), False)
             If IsNothing(v) Then
                 If Not CB Is Nothing Then
-                    CB.MsgBox(1001, SStr(safStrings.str_BQCNotPossibleToCalc, p.ParamsValue("Error")), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                    CB.MsgBox(1001, SStr(safStrings.str_ErrCompute, p.ParamsValue("Error")), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                 End If
                 GoTo Exit_Handler
             End If
@@ -359,7 +359,7 @@ Public Class BQClosingRelation
             v = Q.Evaluate(Q1.Field("QuantityFormula"), False)
             If IsNothing(v) Then
                 If Not CB Is Nothing Then
-                    CB.MsgBox(1001, SStr(safStrings.str_BQCNotPossibleToCalc, p.ParamsValue("Error")), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                    CB.MsgBox(1001, SStr(safStrings.str_ErrCompute, p.ParamsValue("Error")), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                 End If
                 GoTo Exit_Handler
             End If
@@ -402,7 +402,7 @@ Public Class BQClosingRelation
                         vPeriod = BRPeriod.Execute("CalcPeriod", p, 0)
                         If Not IsArray(vPeriod) Then
                             If Not CB Is Nothing Then
-                                CB.MsgBox(1001, SStr(safStrings.str_IDBRPeriodUndefined, ""), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                                CB.MsgBox(1001, SStr(safStrings.str_ErrBRPeriodNotFound, ""), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                             End If
                             GoTo Exit_Handler
                         End If
@@ -495,7 +495,7 @@ Public Class BQClosingRelation
                     v = Q.Evaluate(.Field("Formula"), False)
                     If IsNothing(v) Then
                         If Not CB Is Nothing Then
-                            CB.MsgBox(1001, SStr(safStrings.str_BQCNotPossibleToCalc, p.ParamsValue("Error")), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                            CB.MsgBox(1001, SStr(safStrings.str_ErrCompute, p.ParamsValue("Error")), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                         End If
                         GoTo Exit_Handler
                     End If
@@ -620,7 +620,7 @@ Public Class BQClosingRelation
                                 vPeriod = BRPeriod.Execute("CalcPeriod", p, 0)
                                 If Not IsArray(vPeriod) Then
                                     If Not CB Is Nothing Then
-                                        CB.MsgBox(1001, SStr(safStrings.str_IDBRPeriodUndefined, ""), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
+                                        CB.MsgBox(1001, SStr(safStrings.str_ErrBRPeriodNotFound, ""), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgExclamation, "", "", 0)
                                     End If
                                     GoTo Exit_Handler
                                 End If
@@ -922,7 +922,7 @@ Error_Handler:
         Resume
 Error_Message:
         If Not CB Is Nothing Then
-            CB.MsgBox(0, SStr(safStrings.str_BQCNotPossibleToCalc, Err.Description), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgError, "", "", 0)
+            CB.MsgBox(0, SStr(safStrings.str_ErrCompute, Err.Description), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgError, "", "", 0)
         End If
 
         ' Errors are reported through CB and still return True.

@@ -800,7 +800,7 @@ Implements ISAFObject
              ' IsReference is also True for String, so the TypeOf check keeps strings on the value
              ' path with numbers and dates.
              If IsReference(value) AndAlso Not TypeOf value Is String Then
-                Call mData.set_Field(pIndex, value)
+                mData.Field(pIndex) = value
             Else
                 ' The name is split at its first dot only. For "BRPERIOD.X" the dot is at position
                 ' 9: Left$ gives "BRPERIOD", the field holding the linked object, and Mid$ from
@@ -815,7 +815,7 @@ Implements ISAFObject
                     ' this cast fails. Among the fields above, that means one of the linked-object
                     ' fields.
                     With CType(mData.Field(Left$(pIndex, wMyPoint - 1)), ISAFObject)
-                        Call .set_Field(Mid$(pIndex, wMyPoint + 1), value)
+                        .Field(Mid$(pIndex, wMyPoint + 1)) = value
                     End With
                 Else
                     Call mData.let_Field(pIndex, value)
@@ -949,7 +949,7 @@ Implements ISAFObject
             ' Same split as the field setter: non-string objects go through set_Attributes, and
             ' everything else goes through let_Attributes.
             If IsReference(value) AndAlso Not TypeOf value Is String Then
-                Call mData.set_Attributes(index, value)
+                mData.Attributes(index) = value
             Else
                 Call mData.let_Attributes(index, value)
             End If

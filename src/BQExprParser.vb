@@ -75,7 +75,7 @@ err_:
                 ' A'B becomes 'A''B'.
                 oBRPeriod = mSAFServer.InitObject("BRPeriod", "", "Code = '" & Replace(Trim(paramValues(1)), "'", "''") & "'", "", SAFRecordSetType.RecordSet)
                 If oBRPeriod.EOF = True Then
-                    mError = SStr(safStrings.InvalidPeriodCode, Trim(paramValues(1)))
+                    mError = SStr(safStrings.str_ErrBRPeriodNotFound, Trim(paramValues(1)))
                     Return 0
                 End If
                 oBRPeriodFilter = mSAFServer.newISAFParams
@@ -93,7 +93,7 @@ err_:
                     ' Anything other than an array from CalcPeriod counts as a failed period,
                     ' since the dates are read as elements 0 and 1 below.
                     If Not IsArray(ComputeFunction) Then
-                        mError = SStr(safStrings.CalcPeriodFailed, Trim(paramValues(1)))
+                        mError = SStr(safStrings.str_ErrInvalidBRPeriod, Trim(paramValues(1)))
                         Return 0
                     End If
                 Else
@@ -106,7 +106,7 @@ err_:
                 Dim oQueryTable As ISAFObject
                 oQueryTable = mSAFServer.InitObject(mQueryTable, "", "Code = '" & Replace(Trim(paramValues(0)), "'", "''") & "'", "", SAFRecordSetType.RecordSet)
                 If oQueryTable.EOF = True Then
-                    mError = SStr(safStrings.InvalidBudgetQueryCode, Trim(paramValues(0)))
+                    mError = SStr(safStrings.str_ErrBQListNotFound, Trim(paramValues(0)))
                     Return 0
                 End If
                 oBRPeriodFilter = mSAFServer.newISAFParams

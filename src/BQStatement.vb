@@ -6,8 +6,8 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 Imports WinWrap.Basic
-Imports UIStrings
-Imports UIStrings.SAFStrings
+Imports Mellaria.SAF.SAFAccount.UIStrings
+Imports Mellaria.SAF.SAFAccount.UIStrings.SAFStrings
 Imports System.Runtime.InteropServices
 
 
@@ -152,7 +152,7 @@ AssignAndExit:
                     If Not IsKeyword(Replace(.Field("ReportVar"), ".", "_", , , vbTextCompare)) Then
                         If params.Exists("CallBack") Then
                             iCallBack = CType(ParamsValue(params, "CallBack"), ISAFCallback)
-                            iCallBack.MsgBox(1001, SStr(str_BQS_ErrKeyword, .Field("ReportVar")))
+                            iCallBack.MsgBox(1001, SStr(str_ErrIncorrectFormulaName, .Field("ReportVar")))
                         End If
                         Exit Function
                     End If
@@ -401,7 +401,7 @@ AssignAndExit:
                             iPeriod = ComputePeriod(iBRPeriod, iParams)
                             If Not IsArray(iPeriod) Then
                                 If Not rCallback Is Nothing Then
-                                    rCallback.MsgBox(1001, SStr(str_BQS_CantComputePeriod, .Field("BRPeriod.Code")))
+                                    rCallback.MsgBox(1001, SStr(str_ErrIncorrectPeriod, .Field("BRPeriod.Code")))
                                 End If
                                 GoTo AssignAndExit
                             Else
@@ -462,7 +462,7 @@ AssignAndExit:
                             iPeriod = ComputePeriod(iBRPeriod, iParams)
                             If Not IsArray(iPeriod) Then
                                 If Not rCallback Is Nothing Then
-                                    rCallback.MsgBox(1001, SStr(str_BQS_CantComputePeriod, .Field("Period" & k & ".Code")))
+                                    rCallback.MsgBox(1001, SStr(str_ErrIncorrectPeriod, .Field("Period" & k & ".Code")))
                                 End If
                                 If CInt(ParamsValue(pParams, "AllPeriodsIncluded")) <> 0 Then
                                     Continue For

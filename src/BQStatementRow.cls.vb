@@ -102,7 +102,7 @@ Public Class BQStatementRow
     '   Funzione    : attributes
     '   Descrizione : Ritorna o setta un'attributo dell'oggetto
     '-----------------------------------------------------------------------------------------------------
-    Default Private Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
+    Private Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
             Select Case index
                 ' The index names and columns here must match the fields that InitFields declares

@@ -992,7 +992,7 @@ IsDirect:
 
             sumfld = sumfld & " GROUP BY " & grfld & If(Len(havfl) > 0, " HAVING " & havfl, "")
             fields = fields & " GROUP BY " & grfld & If(Len(havfl) > 0, " HAVING " & havfl, "")
-            If Len(havfl) > 0 Then asis = asis & If(InStr(asis, " WHERE ", 1) > 0, " AND (" & havfl & ")", " WHERE " & havfl)
+            If Len(havfl) > 0 Then asis = asis & If(InStr(asis, " WHERE ", CompareMethod.Text) > 0, " AND (" & havfl & ")", " WHERE " & havfl)
 
         Else
 

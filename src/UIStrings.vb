@@ -5,7 +5,7 @@ Module UIStrings
 	
 	Private strArray(,) As String
 ''' <summary>
-''' Values run 0 to 29 and index rows of strArray, so an entry added before str_Last needs the ReDim
+''' Values run 0 to 30 and index rows of strArray, so an entry added before str_Last needs the ReDim
 ''' in LoadSAFStrings enlarged.
 ''' </summary>
 Enum safStrings
@@ -43,13 +43,14 @@ Enum safStrings
     str_ErrIncorrectFormulaName
     str_ErrFormulaError
     str_ErrIncorrectPeriod
+    str_NoSuchObject
     str_Last
 End Enum
 	
 		Public Sub LoadSAFStrings()
-		' Rows 0..29 cover every enum value; only columns 3 (English), 4 (Estonian) and 5
+		' Rows 0..30 cover every enum value; only columns 3 (English), 4 (Estonian) and 5
 		' (Russian) are used.
-		ReDim strArray(29, 5)
+		ReDim strArray(30, 5)
 		
 		Map_Str(safStrings.str_BQS_ComputingFormulas, "Computing formulas...", "Arvutatakse valemeid...")
 		Map_Str(safStrings.str_BQS_ComputingPFormulas, "Computing period formulas...", "Arvutatakse perioodi valemeid...")
@@ -83,6 +84,7 @@ End Enum
 		Map_Str(safStrings.str_ErrIncorrectFormulaName, "Incorrect formula name: %s", "Vigane lühinimi: %s")
 		Map_Str(safStrings.str_ErrFormulaError, "Error in formula definiton: ", "Viga valemi kirjelduses: ")
 		Map_Str(safStrings.str_ErrIncorrectPeriod, "Incorrect period '%s'", "Vigane ajavahemik '%s'")
+		Map_Str(safStrings.str_NoSuchObject, "%s not found", "%s ei leitud")
 	End Sub
 	
 	Public Function SStr(ByVal sID As safStrings, ParamArray Params() As Object) As String
