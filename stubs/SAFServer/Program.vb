@@ -1,0 +1,142 @@
+' The host's console start (stand-in):
+'   dotnet run --project stubs/SAFServer -- <db> add <Type> Field=Value ...
+'   ... <db> exec <Type> <Command> <ID> [Key=Value ...]   (a key path is written with "/", e.g. SumFields/1/Name=Amount)
+'   ... <db> list <Type|SELECT> [filter]  |  <db> delete <Type> <ID>  |  <db> sql "<statement>"
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.SAFTypeLibNET
+
+Namespace SAFServer
+
+    ''' <summary>Prints notifications and messages, and answers a dialog with its default.</summary>
+    Public Class ConsoleCallback
+        Implements ISAFCallback
+
+        Public Function Notify(ByVal id As Integer, ByVal kind As Integer, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
+            If Not String.IsNullOrWhiteSpace(text) Then Console.WriteLine("[notify] " & text)
+            Return True
+        End Function
+
+        Public Function MsgBox(ByVal id As Integer, ByVal text As String, Optional ByVal style As Integer = 0, Optional ByVal title As String = "", Optional ByVal helpFile As String = "", Optional ByVal helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
+            Console.WriteLine("[message] " & text)
+            Dim buttons As Integer = style And 7
+            Dim second As Boolean = (style And 256) <> 0
+            Select Case buttons
+                Case 1 : Return If(second, 2, 1)          ' OK / Cancel
+                Case 4 : Return If(second, 7, 6)          ' Yes / No
+                Case 3 : Return If(second, 7, 6)          ' Yes / No / Cancel
+                Case Else : Return 1
+            End Select
+        End Function
+
+        Public Function InputBox(ByVal id As Integer, ByVal prompt As String, Optional ByVal title As String = "", Optional ByVal defaultValue As String = "") As String Implements ISAFCallback.InputBox
+            Console.WriteLine("[input] " & prompt & " -> " & defaultValue)
+            Return defaultValue
+        End Function
+    End Class
+
+    Module Program
+
+        ''' <summary>A value typed on the command line: a number, a date (yyyy-mm-dd), True/False, or text.</summary>
+        Function ParseValue(ByVal s As String) As Object
+            Dim i As Integer, d As Decimal, dt As Date, b As Boolean
+            If Integer.TryParse(s, i) Then Return i
+            If Decimal.TryParse(s, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, d) Then Return d
+            If Text.RegularExpressions.Regex.IsMatch(s, "^\d{4}-\d\d-\d\d") AndAlso Date.TryParse(s, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt) Then Return dt
+            If Boolean.TryParse(s, b) Then Return b
+            Return s
+        End Function
+
+        Function Show(ByVal v As Object) As String
+            If v Is Nothing Then Return "NULL"
+            If TypeOf v Is Date Then Return CDate(v).ToString("yyyy-MM-dd" & If(CDate(v).TimeOfDay.Ticks = 0, "", " HH:mm:ss"))
+            If TypeOf v Is Array Then
+                Dim parts As New List(Of String)
+                For Each x As Object In CType(v, Array) : parts.Add(Show(x)) : Next
+                Return "(" & String.Join(", ", parts) & ")"
+            End If
+            If TypeOf v Is ISAFObject Then Return "<object>"
+            Return Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        Sub PrintRows(ByVal obj As ISAFObject)
+            Dim rec As SAFRecord = TryCast(obj, SAFRecord)
+            Dim names As New List(Of String)
+            For Each f As ISAFField In obj.Fields
+                If f.FType <> 1000 AndAlso String.IsNullOrEmpty(f.LinkObject) Then names.Add(f.Name)
+            Next
+            If names.Count = 0 AndAlso rec IsNot Nothing Then names.AddRange(rec.ColumnNames())
+            Console.WriteLine(String.Join(" | ", names))
+            obj.FirstRec()
+            While Not obj.EOF
+                Console.WriteLine(String.Join(" | ", names.Select(Function(n) Show(obj.Field(n)))))
+                obj.NextRec()
+            End While
+            Console.WriteLine("(" & obj.Count & " rows)")
+        End Sub
+
+        Function ErrorText(ByVal obj As ISAFObject) As String
+            Dim t As String = Convert.ToString(obj.Attributes(CType(SAFRecord.ErrorAttribute, ISAFObjectAttributeEnum)))
+            If t = "" Then t = SAFRecord.EngineOf(obj)?.ErrorText
+            Return If(t, "")
+        End Function
+
+        Function Main(ByVal args As String()) As Integer
+            If args.Length < 2 Then
+                Console.Error.WriteLine("usage: <db> add|exec|list|delete|sql ...")
+                Return 2
+            End If
+            Dim server As New SAFServerHost(args(0))
+            Select Case args(1).ToLowerInvariant()
+                Case "add"
+                    Dim obj As ISAFObject = server.NewObject(args(2))
+                    obj.AddNew()
+                    For Each a As String In args.Skip(3)
+                        Dim eq As Integer = a.IndexOf("="c)
+                        obj.Field(a.Substring(0, eq)) = ParseValue(a.Substring(eq + 1))
+                    Next
+                    If obj.Update() Then
+                        Console.WriteLine("ID " & Show(obj.Field("ID")))
+                        Return 0
+                    End If
+                    Console.WriteLine("Error: " & ErrorText(obj))
+                    Return 1
+                Case "exec"
+                    Dim obj As ISAFObject = server.NewObject(args(2))
+                    Dim id As Integer = If(args.Length > 4, CInt(args(4)), 0)
+                    Dim p As ISAFParams = server.newISAFParams()
+                    If id <> 0 Then p.ParamsValue("ID", "1") = id
+                    p.ParamsValue("CallBack") = New ConsoleCallback()
+                    For Each a As String In args.Skip(5)
+                        Dim eq As Integer = a.IndexOf("="c)
+                        p.ParamsValue(a.Substring(0, eq).Split("/"c)) = ParseValue(a.Substring(eq + 1))
+                    Next
+                    Dim res As Object = obj.Execute(args(3), p, id)
+                    Console.WriteLine("Result: " & Show(res))
+                    If p.Exists("ReturnID") Then Console.WriteLine("ReturnID: " & Show(p.ParamsValue("ReturnID")))
+                    If p.Exists("Error") Then Console.WriteLine("Error: " & Show(p.ParamsValue("Error")))
+                    Return 0
+                Case "list"
+                    PrintRows(server.InitObject(args(2), "", If(args.Length > 3, args(3), ""), ""))
+                    Return 0
+                Case "delete"
+                    Dim obj As ISAFObject = server.InitObject(args(2), "", "ID=" & CInt(args(3)), "")
+                    If obj.EOF Then Console.WriteLine("Error: no " & args(2) & " " & args(3)) : Return 1
+                    If obj.Delete() Then Console.WriteLine("Deleted") : Return 0
+                    Console.WriteLine("Error: " & ErrorText(obj))
+                    Return 1
+                Case "sql"
+                    If args(2).TrimStart().StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) Then
+                        PrintRows(server.InitObject(args(2)))
+                    Else
+                        server.Connect.ExecuteSQL(args(2))
+                        Console.WriteLine("OK")
+                    End If
+                    Return 0
+            End Select
+            Console.Error.WriteLine("unknown command " & args(1))
+            Return 2
+        End Function
+
+    End Module
+
+End Namespace
