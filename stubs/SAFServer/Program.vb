@@ -40,7 +40,7 @@ Namespace SAFServer
         Function ParseValue(ByVal s As String) As Object
             Dim i As Integer, d As Decimal, dt As Date, b As Boolean
             If Integer.TryParse(s, i) Then Return i
-            If Decimal.TryParse(s, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, d) Then Return d
+            If Decimal.TryParse(s, Globalization.NumberStyles.AllowDecimalPoint Or Globalization.NumberStyles.AllowLeadingSign, Globalization.CultureInfo.InvariantCulture, d) Then Return d
             If Text.RegularExpressions.Regex.IsMatch(s, "^\d{4}-\d\d-\d\d") AndAlso Date.TryParse(s, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, dt) Then Return dt
             If Boolean.TryParse(s, b) Then Return b
             Return s

@@ -76,7 +76,7 @@ Namespace SAFServer
         ''' <summary>The table the rows are saved to: the first table after FROM in Query.</summary>
         Public ReadOnly Property TableName As String
             Get
-                Dim m As Match = Regex.Match(mQuery, "\bFROM\s+\[?(\w+)", RegexOptions.IgnoreCase)
+                Dim m As Match = Regex.Match(SourceQuery, "\bFROM\s+\[?(\w+)", RegexOptions.IgnoreCase)
                 Return If(m.Success, m.Groups(1).Value, mType)
             End Get
         End Property
@@ -143,9 +143,18 @@ Namespace SAFServer
 
         ' ---- opening and navigation ------------------------------------------------------------------
 
-        ''' <summary>The SELECT that Init runs: Query, narrowed by Filter and sorted by Order.</summary>
+        ''' <summary>Query, or the base query (saAttrBaseQuery) that a class reads its rows from when its Query names a
+        ''' type stored in another table.</summary>
+        Private ReadOnly Property SourceQuery As String
+            Get
+                Dim b As Object = Attributes(ISAFObjectAttributeEnum.saAttrBaseQuery)
+                Return If(TypeOf b Is String AndAlso CStr(b) <> "", CStr(b), mQuery)
+            End Get
+        End Property
+
+        ''' <summary>The SELECT that Init runs: the source query, narrowed by Filter and sorted by Order.</summary>
         Public Function SelectText() As String
-            Dim sql As String = mQuery
+            Dim sql As String = SourceQuery
             If mFilter.Trim() <> "" Then sql = "SELECT * FROM (" & sql & ") WHERE " & mFilter
             If mOrder.Trim() <> "" Then
                 If mFilter.Trim() = "" Then sql = "SELECT * FROM (" & sql & ")"

@@ -100,9 +100,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFBinary_Type = 3
         SAFBitType = 11
         safBoolean = 11
-        SAFByte = 3
-        SAFCHAR = 10
-        SAFCurrency = 5
+        SAFBYTE = 10
+        SAFChar = 10
+        safCurrency = 20
         SAFCurrency_Type = 5
         SAFDate = 8
         SAFDateField = 8
@@ -117,7 +117,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFDTUnicode = 10
         safFloat = 20
         safGUID = 10
-        SAFINTEGER = 4
+        SAFInteger = 4
         SAFIntegerField = 4
         SAFIntegerType = 4
         saFlag = 3
@@ -125,22 +125,22 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFLink_Type = 1000
         SAFLinkedObject = 1000
         SAFLinkField = 1000
-        SAFLong = 4
+        safLong = 4
         SAFLong_Type = 4
         SAFLongField = 3
         SAFLongInteger = 3
         SAFLongVarCharType = 3
         SAFMemo = 12
-        SAFMoney = 5
+        safMoney = 5
         SAFNTextType = 10
-        SAFOBJECT = 1000
+        SAFObject = 1000
         SAFObjectType = 1000
         SAFReal = 20
         SAFShort = 3
-        SAFString = 10
+        safString = 10
         SAFString_Type = 10
         SAFSYS_FLAGS = 3
-        safText = 10
+        SAFText = 10
         SAFTextField = 10
         SAFTypeBit = 11
         SAFTypeChar = 10
@@ -842,31 +842,31 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum SQLExecuteEnum
-        ciSQL_Raw = 1
-        enuSQLDefaultLocation = 2
-        enuSQLIsolate = 3
-        execNonQuery = 4
-        SAFDelGarbage = 5
-        SAFExecSQLStatement = 6
-        SAFExecute = 7
-        SAFExecuteNoRecords = 8
-        safSQLExecNoLog = 9
-        safSQLExecNormal = 10
-        saSQLExecuteTryWithoutTransaction = 11
-        saSQLExecuteWithTransaction = 12
-        saSQLNoTransaction = 13
-        seUpdate = 14
-        snConnection = 15
-        SQLDelete = 16
-        sqlexdefault = 17
-        SQLExec_Normal = 18
-        SQLExec_Transaction = 19
-        SQLExecDefault = 20
-        SQLExecNoRecords = 21
-        SQLExecuteNoRecords = 22
-        sqlexswitchcr = 23
-        sxeNoRecordCount = 24
-        sxeNotLogSave = 25
+        ciSQL_Raw = 10
+        enuSQLDefaultLocation = 11
+        enuSQLIsolate = 12
+        execNonQuery = 13
+        SAFDelGarbage = 14
+        SAFExecSQLStatement = 15
+        SAFExecute = 16
+        SAFExecuteNoRecords = 17
+        safSQLExecNoLog = 18
+        safSQLExecNormal = 19
+        saSQLExecuteTryWithoutTransaction = 20
+        saSQLExecuteWithTransaction = 21
+        saSQLNoTransaction = 22
+        seUpdate = 23
+        snConnection = 24
+        SQLDelete = 25
+        sqlexdefault = 26
+        SQLExec_Normal = 27
+        SQLExec_Transaction = 28
+        SQLExecDefault = 29
+        SQLExecNoRecords = 30
+        SQLExecuteNoRecords = 31
+        sqlexswitchcr = 32
+        sxeNoRecordCount = 33
+        sxeNotLogSave = 34
     End Enum
 
     Public Enum SAFServerAttributeEnum
@@ -953,7 +953,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFMsgError = 16
         SAFMsgExclamation = 48
         SAFMsgOKCancel = 1
-        SAFMsgOKOnly = 0
+        safMsgOKOnly = 0
         safMsgQuestion = 32
         safMsgYesNo = 4
     End Enum
