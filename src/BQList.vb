@@ -38,6 +38,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.saRowTouchOnUpdate) = False
             mData.Attributes(ISAFObjectAttributeEnum.saIsValidError) = sUniqueError
+            mErrorDescription = sUniqueError
             ISAFObject_Update = False
         Else
             ISAFObject_Update = mData.Update()

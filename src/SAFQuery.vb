@@ -1784,7 +1784,7 @@ addcond:
                 If CBool(ParamsValue(pParams, "SQLOnly")) Then
 
                     p_paramsOB = _mSAFConnect.Parent.newISAFParams
-                    ParamsValue(p_paramsOB, "SQL") = sel
+                    ParamsValue(p_paramsOB, "SQL") = lfield
                     ParamsValue(pParams, "SQL") = _mSAFConnect.Execute("ParseSQL", p_paramsOB)
                     ParamsValue(pParams, "PseudoSQL") = lfield
 

@@ -74,6 +74,15 @@ Namespace SAFServer
             Console.WriteLine("(" & obj.Count & " rows)")
         End Sub
 
+        ''' <summary>The other values a command wrote into its params (e.g. SumFields/1/Value, SQL), by key path.</summary>
+        Sub PrintOutputs(ByVal node As ISAFParams, ByVal prefix As String, ByVal given As HashSet(Of String))
+            For Each c As ISAFParams In node
+                Dim path As String = prefix & c.Name
+                If c.Value IsNot Nothing AndAlso Not given.Contains(path) AndAlso Not {"ID/1", "CallBack", "Result", "ReturnID", "Error"}.Contains(path) Then Console.WriteLine(path & ": " & Show(c.Value))
+                PrintOutputs(c, path & "/", given)
+            Next
+        End Sub
+
         Function ErrorText(ByVal obj As ISAFObject) As String
             Dim t As String = Convert.ToString(obj.Attributes(CType(SAFRecord.ErrorAttribute, ISAFObjectAttributeEnum)))
             If t = "" Then t = SAFRecord.EngineOf(obj)?.ErrorText
@@ -114,6 +123,7 @@ Namespace SAFServer
                     Console.WriteLine("Result: " & Show(res))
                     If p.Exists("ReturnID") Then Console.WriteLine("ReturnID: " & Show(p.ParamsValue("ReturnID")))
                     If p.Exists("Error") Then Console.WriteLine("Error: " & Show(p.ParamsValue("Error")))
+                    PrintOutputs(p, "", New HashSet(Of String)(args.Skip(5).Select(Function(a) a.Substring(0, a.IndexOf("="c))), StringComparer.OrdinalIgnoreCase))
                     Return 0
                 Case "list"
                     PrintRows(server.InitObject(args(2), "", If(args.Length > 3, args(3), ""), ""))

@@ -166,7 +166,12 @@ Namespace SAFServer
         Public Function Init() As Boolean Implements ISAFObject.Init
             mEdit = Nothing : mAdding = False
             Try
-                mRows = mConnect.ReadRows(SelectText(), mFields)
+                Dim cols As List(Of String) = If(mType = "" AndAlso mFields.Count = 0, New List(Of String), Nothing)
+                mRows = mConnect.ReadRows(SelectText(), mFields, Nothing, cols)
+                ' a SELECT opened as it is has the result's columns as its fields
+                If cols IsNot Nothing Then
+                    For Each c As String In cols.Distinct(StringComparer.OrdinalIgnoreCase) : mFields.Add(New SAFField With {.Name = c}) : Next
+                End If
             Catch ex As Exception
                 mRows = New List(Of Dictionary(Of String, Object))
                 mPos = 0
@@ -322,6 +327,8 @@ Namespace SAFServer
                 mEdit = New Dictionary(Of String, Object)(mRows(mPos), StringComparer.OrdinalIgnoreCase)
                 mAdding = False
             End If
+            Dim f As ISAFField = mFields(pIndex)
+            If f IsNot Nothing AndAlso (f.FType = 10 OrElse f.FType = 12) AndAlso pValue IsNot Nothing AndAlso Not TypeOf pValue Is DBNull Then pValue = CStr(pValue) ' a text field holds text
             mEdit(pIndex) = If(TypeOf pValue Is DBNull, Nothing, pValue)
         End Sub
 
@@ -334,7 +341,7 @@ Namespace SAFServer
             Dim key As Object = CurrentValue(CStr(If(f.LinkProperty.Value, "ID")))
             Dim filter As String = If(key Is Nothing, "1=0", f.LinkQuery.Replace("<?>", SqlLiteral(key)))
             obj = mConnect.Server.InitObject(f.LinkObject, "", filter, "")
-            If f.LinkOrder <> "" Then obj.Order = f.LinkOrder : obj.Init()
+            If obj IsNot Nothing AndAlso f.LinkOrder <> "" Then obj.Order = f.LinkOrder : obj.Init()
             mLinks(f.Name) = obj
             Return obj
         End Function

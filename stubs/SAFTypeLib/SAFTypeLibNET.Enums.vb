@@ -43,7 +43,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         ftDate = 8
         ftDateTime = 8
         ftEntity = 1000
-        ftExpr = 20
+        ftExpr = 1000
         ftFloat = 5
         ftInt16 = 3
         ftInt32 = 4
@@ -1057,7 +1057,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     Public Enum SAFFieldTypeEnum
-        ftExpr = 20
+        ftExpr = 1000
     End Enum
 
     Public Enum SAFVariantType
