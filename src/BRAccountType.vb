@@ -41,6 +41,16 @@ Public Class BRAccountType
     Function AggregateRecords(ByRef Params As SAFParamsTypeLib.ISAFParams) As Object
         Dim rc As Object = Nothing
 
+        ' Each nonzero ID entry is merged into TargetID by AggrRec; rc turns True once one merge
+        ' succeeds and stays Nothing otherwise.
+        For Each idElem As ISAFParams In ParamsObject(Params, New String() {"ID"})
+            Dim id As Integer = ParamsValue(idElem, New String() {""})
+            If id <> 0 Then
+                If AggrRec(mData, id, Params) Then
+                    rc = True
+                End If
+            End If
+        Next
         Return rc
     End Function
 

@@ -262,17 +262,18 @@ Public Class BRPeriod
                 ' 2024.
                 GetDate = DateSerial(RefDate.Year, 1, 1).AddMonths(RefDate.Month).AddDays(-1)
             Case "QB" ' debut du trimestre
-                ' Snaps to the quarter's first month. For August: (8 - 1) \ 3 * 3 = 6 months after
+                ' Snaps to the quarter's first month. For August: ((8 - 1) \ 3) * 3 = 6 months after
                 ' 1 Jan, which gives 1 Jul.
-                GetDate = DateSerial(RefDate.Year, 1, 1).AddMonths((RefDate.Month - 1) \ 3 * 3)
+                GetDate = DateSerial(RefDate.Year, 1, 1).AddMonths(((RefDate.Month - 1) \ 3) * 3)
             Case "QE" ' fin de trimestre
                 ' For August: ((8 - 1) \ 3 + 1) * 3 = 9 months after 1 Jan is 1 Oct, and one day
                 ' earlier gives 30 Sep.
                 GetDate = DateSerial(RefDate.Year, 1, 1).AddMonths(((RefDate.Month - 1) \ 3 + 1) * 3).AddDays(-1)
             Case "WB" ' début de semaine
-                GetDate = RefDate.AddDays(RefDate.DayOfWeek - 1)
+                ' Weeks run Monday to Sunday: step back to the Monday of RefDate's week.
+                GetDate = RefDate.AddDays(-((RefDate.DayOfWeek + 6) Mod 7))
             Case "WE" ' fin de semaine
-                GetDate = RefDate.AddDays(RefDate.DayOfWeek + 8)
+                GetDate = RefDate.AddDays(6 - (RefDate.DayOfWeek + 6) Mod 7)
             Case Else
                 ' Any other text is read as a literal date. If the conversion fails, the result is
                 ' Date.MinValue, which every caller rejects with its check for dates before 1900.

@@ -246,7 +246,9 @@ Namespace SAFServer
             For Each r In mConnect.ReadRows("SELECT ID FROM (" & SelectText() & ") WHERE " & vFind, Nothing)
                 ids.Add(CStr(r("ID")))
             Next
-            Dim i As Integer = mRows.FindIndex(Function(r) r.ContainsKey("ID") AndAlso r("ID") IsNot Nothing AndAlso ids.Contains(CStr(r("ID"))))
+            Dim match As Predicate(Of Dictionary(Of String, Object)) = Function(r) r.ContainsKey("ID") AndAlso r("ID") IsNot Nothing AndAlso ids.Contains(CStr(r("ID")))
+            Dim i As Integer = mRows.FindIndex(match)
+            If i < 0 AndAlso ids.Count > 0 AndAlso Init() Then i = mRows.FindIndex(match) ' not opened yet (or the row came later): open the set
             Return GoTo_(If(i < 0, mRows.Count, i))
         End Function
 

@@ -98,7 +98,7 @@ Namespace Mellaria.SAF.ServFunctions
             Try
                 If sql.TrimStart().StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) Then
                     Dim rs As ISAFObject = conn.Parent.InitObject(sql)
-                    Return rs IsNot Nothing
+                    Return rs IsNot Nothing AndAlso CStr(If(rs.Attributes(ISAFObjectAttributeEnum.SAFLastErrorDescription), "")) = "" ' a failed open leaves its error text
                 End If
                 Dim r As Object = conn.ExecuteSQL(sql)
                 Return Not (TypeOf r Is Boolean AndAlso Not CBool(r))
@@ -202,6 +202,7 @@ Namespace Mellaria.SAF.ServFunctions
             Dim table As String = TableOf(obj)
             Try
                 If conn.Parent.InitObject("SELECT ID FROM " & table & " WHERE ID=" & target).EOF Then Return False
+                If conn.Parent.InitObject("SELECT ID FROM " & table & " WHERE ID=" & id).EOF Then Return False
                 Dim links As Array = TryCast(ClassAttribute(obj, 3), Array)
                 If links IsNot Nothing AndAlso links.Rank = 2 AndAlso links.GetLength(1) >= 2 Then
                     For i As Integer = links.GetLowerBound(0) To links.GetUpperBound(0)
