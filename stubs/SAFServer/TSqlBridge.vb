@@ -18,7 +18,7 @@ Namespace SAFServer
         Private Const LO As Char = ChrW(1)
         Private Const LC As Char = ChrW(2)
         Private ReadOnly LitRef As New Regex("\x01(\d+)\x02")
-        ' Names declared with DECLARE @t TABLE, kept for later statements of the same connection.
+        ' Names declared with DECLARE @t TABLE (a TEMP table "@t"), so that later statements find them.
         Private ReadOnly TableVars As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         Private ReadOnly Keywords As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
@@ -29,7 +29,7 @@ Namespace SAFServer
         ' Functions whose result is text: a + next to one of them joins text.
         Private ReadOnly TextFuncs As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
             "substr", "substring", "rtrim", "ltrim", "trim", "upper", "lower", "replace", "format", "char", "nchar",
-            "space", "replicate", "str", "concat"}
+            "space", "replicate", "str", "concat", "tsql_format"}
 
         ' ---- ToSqlite ------------------------------------------------------------------------------------------
 
@@ -128,7 +128,7 @@ Namespace SAFServer
             Return al.Success AndAlso Not Keywords.Contains(al.Groups(1).Value)
         End Function
 
-        ''' <summary>Rewrites calls: CAST/CONVERT to datetime, LEFT/RIGHT to substr, FORMAT's "..." arguments.</summary>
+        ''' <summary>Rewrites calls: CAST/CONVERT to date types, LEFT/RIGHT to substr, FORMAT to TSQL_FORMAT.</summary>
         Private Function Calls(ByVal s As String, ByVal lits As List(Of String)) As String
             Dim found As MatchCollection = Regex.Matches(s, "(?<![\w.$@#])(CAST|CONVERT|LEFT|RIGHT|FORMAT)\s*\(", RX)
             For k As Integer = found.Count - 1 To 0 Step -1
@@ -142,17 +142,20 @@ Namespace SAFServer
                 Select Case m.Groups(1).Value.ToUpperInvariant()
                     Case "CAST"
                         Dim c As Match = Regex.Match(inner, "^(.*)\s+AS\s+([A-Za-z]\w*)\s*(?:\([^)]*\))?\s*$", RX)
-                        If c.Success AndAlso IsDateType(c.Groups(2).Value) Then repl = "TSQL_DATETIME(" & c.Groups(1).Value & ")"
+                        If c.Success AndAlso IsDateType(c.Groups(2).Value) Then repl = DateCall(c.Groups(2).Value, c.Groups(1).Value)
                     Case "CONVERT"
                         If args.Count >= 2 Then
                             Dim t As String = args(0).Trim()
-                            repl = If(IsDateType(Regex.Match(t, "^\w+").Value), "TSQL_DATETIME(" & args(1) & ")", "CAST(" & args(1) & " AS " & t & ")")
+                            Dim typ As String = Regex.Match(t, "^\w+").Value
+                            repl = If(IsDateType(typ), DateCall(typ, args(1)), "CAST(" & args(1) & " AS " & t & ")")
                         End If
                     Case "LEFT"
                         If args.Count = 2 Then repl = "substr(" & args(0) & ", 1, " & args(1) & ")"
                     Case "RIGHT"
                         If args.Count = 2 Then repl = "substr(" & args(0) & ", -(" & args(1) & "), " & args(1) & ")"
                     Case "FORMAT"
+                        ' T-SQL's FORMAT (.NET formats), not SQLite's printf-like format()
+                        repl = "TSQL_FORMAT(" & inner & ")"
                         ' BRAccInf turns the quotes of FORMAT arguments into double quotes: they are text here
                         For Each a As String In args
                             Dim q As Match = LitRef.Match(a.Trim())
@@ -171,8 +174,14 @@ Namespace SAFServer
             Return Regex.IsMatch(t, "^(datetime|smalldatetime|date|datetime2)$", RegexOptions.IgnoreCase)
         End Function
 
+        ' A value as stored date text; "date" drops the time of day.
+        Private Function DateCall(ByVal typ As String, ByVal x As String) As String
+            Return If(typ.ToLowerInvariant() = "date", "TSQL_DATE(", "TSQL_DATETIME(") & x & ")"
+        End Function
+
         ''' <summary>SELECT TOP n ... becomes SELECT ... LIMIT n, at the end of its own (sub)query.</summary>
         Private Function TopToLimit(ByVal s As String) As String
+            s = Regex.Replace(s, "\bTOP\s*\(?\s*100\s*\)?\s+PERCENT\b", "", RX)
             Dim rxTop As New Regex("\bSELECT\s+(?:(DISTINCT|ALL)\s+)?TOP\s*(?:\(\s*(\d+)\s*\)|(\d+))\s*", RX)
             Do
                 Dim m As Match = rxTop.Match(s)
@@ -570,6 +579,7 @@ Namespace SAFServer
         Public Sub RegisterFunctions(ByVal conn As SqliteConnection)
             conn.CreateFunction(Of String)("GETDATE", Function() Date.Now.ToString(DateFormat, Inv), False)
             conn.CreateFunction(Of Object, Object)("TSQL_DATETIME", Function(v) DateText(AsDate(v)), True)
+            conn.CreateFunction(Of Object, Object)("TSQL_DATE", Function(v) If(AsDate(v) Is Nothing, Nothing, DateText(CDate(AsDate(v)).Date)), True)
             conn.CreateFunction(Of Object, Object)("YEAR", Function(v) DatePartOf("year", v), True)
             conn.CreateFunction(Of Object, Object)("MONTH", Function(v) DatePartOf("month", v), True)
             conn.CreateFunction(Of Object, Object)("DAY", Function(v) DatePartOf("day", v), True)
@@ -579,8 +589,8 @@ Namespace SAFServer
             conn.CreateFunction(Of Object, Object)("LEN", AddressOf LenOf, True)
             conn.CreateFunction(Of Object, Object, Object)("CHARINDEX", Function(f, v) CharIndexOf(f, v, Nothing), True)
             conn.CreateFunction(Of Object, Object, Object, Object)("CHARINDEX", AddressOf CharIndexOf, True)
-            conn.CreateFunction(Of Object, Object, Object)("FORMAT", Function(v, f) FormatOf(v, f, Nothing), True)
-            conn.CreateFunction(Of Object, Object, Object, Object)("FORMAT", AddressOf FormatOf, True)
+            conn.CreateFunction(Of Object, Object, Object)("TSQL_FORMAT", Function(v, f) FormatOf(v, f, Nothing), True)
+            conn.CreateFunction(Of Object, Object, Object, Object)("TSQL_FORMAT", AddressOf FormatOf, True)
             ' money rounds as decimals do: round(2.675, 2) is 2.68, not SQLite's 2.67
             conn.CreateFunction(Of Object, Object, Object)("ROUND", Function(v, n) RoundOf(v, n, Nothing), True)
             conn.CreateFunction(Of Object, Object, Object, Object)("ROUND", AddressOf RoundOf, True)

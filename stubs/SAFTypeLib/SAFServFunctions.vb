@@ -36,7 +36,7 @@ Namespace Mellaria.SAF.ServFunctions
 
         ''' <summary>A quoted date literal that compares with the host's stored dates ('yyyy-MM-dd HH:mm:ss'); the time only when withTime. The third flag is accepted and changes nothing: every caller, (d, False, False) included, puts the literal inline in SQL.</summary>
         Public Function SQLDate(ByVal value As Object, Optional ByVal withTime As Boolean = False, Optional ByVal flag As Boolean = True) As String
-            Dim d As Date = CDate(value)
+            Dim d As Date = If(TypeOf value Is Date OrElse TypeOf value Is String, CDate(value), Date.FromOADate(CDbl(value)))
             If Not withTime Then d = d.Date
             Return "'" & d.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
         End Function
