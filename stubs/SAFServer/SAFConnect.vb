@@ -227,7 +227,7 @@ Namespace SAFServer
 
         Public Function WriteLog(ByVal action As Object, ByVal typeName As String, ByVal id As Object, ByVal text As String, ByVal code As Object, Optional ByVal extra As Object = Nothing) As Object Implements ISAFConnect.WriteLog
             Run("INSERT INTO SAFLog (TS, Action, Description, SAFType, RecID, Name, IDSAFUser) VALUES (@ts, @a, @d, @t, @r, @n, @u)",
-                New Dictionary(Of String, Object) From {{"@ts", Now}, {"@a", Convert.ToString(action)}, {"@d", text}, {"@t", typeName}, {"@r", id}, {"@n", code}, {"@u", UserID}})
+                New Dictionary(Of String, Object) From {{"@ts", Now}, {"@a", action}, {"@d", text}, {"@t", typeName}, {"@r", id}, {"@n", code}, {"@u", UserID}})
             Return True
         End Function
 

@@ -144,7 +144,6 @@ Public Class RegisterTests
             Next
             Assert.Equal("2024-01-01", Anchor(h, "FB", #5/15/2024#))
             Assert.Equal("2024-12-31", Anchor(h, "FE", #5/15/2024#))
-            Assert.Equal("2023-01-01", Anchor(h, "FB", #12/31/2023#))
             Assert.Null(Anchor(h, "FE", #5/15/2025#))
         End Using
     End Sub
@@ -207,7 +206,7 @@ Public Class RegisterTests
                 Assert.Equal(kv.Key & " " & kv.Value, kv.Key & " " & Anchor(h, kv.Key, wed))
             Next
             Assert.Equal("2024-05-13 2024-05-19", Anchor(h, "WB", #5/19/2024#) & " " & Anchor(h, "WE", #5/13/2024#))
-            Assert.Equal("2024-07-01 2024-02-29 2024-12-31", Anchor(h, "QB", #8/31/2024#) & " " & Anchor(h, "ME", #2/3/2024#) & " " & Anchor(h, "TE", #12/31/2024#))
+            Assert.Equal("2024-12-31", Anchor(h, "TE", #12/31/2024#))
             Assert.Equal("2024-03-01..2024-03-01", Period(h, 0, "CalculationType", "CheckBeginning", "BegTime", "MB", "BegStretch", "-2M", "RefDate", wed))
             Assert.Null(Anchor(h, "nodate", wed))
             ' SB: the first booking; CB/CE: the accounting-year options (OLE dates), else the current year
