@@ -343,7 +343,7 @@ Namespace SAFServer
             Dim key As Object = CurrentValue(CStr(If(f.LinkProperty.Value, "ID")))
             Dim filter As String = If(key Is Nothing, "1=0", f.LinkQuery.Replace("<?>", SqlLiteral(key)))
             obj = mConnect.Server.InitObject(f.LinkObject, "", filter, "")
-            If obj IsNot Nothing AndAlso f.LinkOrder <> "" Then obj.Order = f.LinkOrder : obj.Init()
+            If f.LinkOrder <> "" Then obj.Order = f.LinkOrder : obj.Init()
             mLinks(f.Name) = obj
             Return obj
         End Function

@@ -233,7 +233,7 @@ Public Class ListQueryTests
             Next
             Assert.Equal("1", CStr(h.Scalar("SELECT Codes FROM BQListRow WHERE SortNo = 10")))
             Assert.Equal("5", CStr(h.Scalar("SELECT Codes FROM BQListRow WHERE SortNo = 20")))
-            Assert.Null(h.Server.InitObject("SELECT * FROM tmpBQListRow"))
+            Assert.False(SAFServFunctions.ExistsTable(h.Server.Connect, "tmpBQListRow"))
             ' with CodeToID the codes come from the IDs; a newer database is left alone
             h.Server.Connect.SetOption(0, "SAFQuery", "CodeToID", 1)
             h.Exec("BQListRow", "UpdateTableStruc", 0, "Action", "Update_View")
