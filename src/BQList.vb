@@ -149,7 +149,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
             " AND <ALIAS>.DealDate <= " & SQLDate(ParamsValue(pParams, "EndDate"), False, True)
         End If
         If Trim(ParamsValue(pParams, "AdditionalFilter")) <> "" Then
-            QueryInfo.FilterRenamed = QueryInfo.FilterRenamed & " AND (" & Trim(ParamsValue(pParams, "AdditionalFilter")) & ")"
+            QueryInfo.FilterRenamed = QueryInfo.FilterRenamed & If(QueryInfo.FilterRenamed = "", "(", " AND (") & Trim(ParamsValue(pParams, "AdditionalFilter")) & ")"
         End If
         MakeQuery = SAFQuery.MakeQuery(mSAFConnect, QueryInfo, pParams)
     End Function

@@ -147,6 +147,12 @@ Public Class ListQueryTests
             Assert.Equal("107.5", Amounts(h, q))
             Dim p As ISAFParams = h.Exec("BQList", "MakeQuery", q, "SumFields/1/Name", "Amount")
             Assert.Equal(107.5D, CDec(p.ParamsValue("SumFields", 1, "Value")))
+            ' views that do not group sort the rows: credit account code, then amount descending
+            Dim s As Integer = List(h, "S", "Amount|>|0")
+            h.Add("BQListView", "IDBQList", s, "Field", "C_ACCOUNT.Code", "IsGrouping", False, "SortNo", 1)
+            h.Add("BQListView", "IDBQList", s, "Field", "Amount", "IsGrouping", False, "SortNo", 2)
+            Amounts(h, s)
+            Assert.Equal("7.5,100,40", String.Join(",", CType(h.Server.InitObject("SELECT Amount FROM BPBookingRow WHERE IDBQList = " & s & " ORDER BY ID").GetRows(-1, Nothing, "Amount"), Object(,)).Cast(Of Object).Select(Function(x) CDec(x).ToString(Globalization.CultureInfo.InvariantCulture))))
         End Using
     End Sub
 
@@ -217,6 +223,10 @@ Public Class ListQueryTests
             h.Exec("BPBooking", "MakeReport", rep)
             Assert.Equal(3, h.Scalar("SELECT COUNT(*) FROM BPBookingRow WHERE IDBPBooking = " & rep))
             Assert.Null(h.Exec("BPBooking", "MakeReport", 99).ParamsValue("Result"))
+            ' without dates the additional query still filters (no stray AND before it)
+            Dim nodates As Integer = CInt(h.Add("BPBooking", "Name", "R3", "IDBQList", q, "IDAddQuery", addq).Field("ID"))
+            h.Exec("BPBooking", "MakeReport", nodates)
+            Assert.Equal(140D, CDec(h.Scalar("SELECT SUM(Amount) FROM BPBookingRow WHERE IDBPBooking = " & nodates)))
         End Using
     End Sub
 
