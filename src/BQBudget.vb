@@ -46,7 +46,7 @@ Imports Mellaria.SAF.ServFunctions
         End If
 
         If Not SAFServFunctions.SQLDelete(mSAFConnect, "DELETE FROM BPBudgetRow WHERE IDSAFUser=" & mSAFConnect.UserID & _
-            " AND IDBPBudget=" & iBQBudget, SQLExecuteEnum.SAFExecute) Then Exit Function
+            " AND IDBPBudget=" & iBPBudget, SQLExecuteEnum.SAFExecute) Then Exit Function
 
         r = mSAFConnect.Parent.NewObject("BQStatement")
         t = mSAFConnect.Parent.InitObject("SELECT * FROM BQBudget WHERE ID=" & iBQBudget, "", "", "", SAFRecordSetType.SAFDynaRS)
