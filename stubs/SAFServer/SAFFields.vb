@@ -60,12 +60,17 @@ Namespace SAFServer
         Private ReadOnly mList As New List(Of SAFField)
         Private ReadOnly mAttributes As New Dictionary(Of Integer, Boolean)
 
+        Private mPending As SAFField
+
+        ''' <summary>A new field; the same one until it is added, so that `With .newField ... End With : .Add(.newField)` adds the field set up.</summary>
         Public Function newField() As ISAFField Implements ISAFFields.newField
-            Return New SAFField
+            If mPending Is Nothing Then mPending = New SAFField
+            Return mPending
         End Function
 
         Public Sub Add(ByVal field As ISAFField) Implements ISAFFields.Add
             mList.Add(CType(field, SAFField))
+            If field Is mPending Then mPending = Nothing
         End Sub
 
         Public Sub Clear() Implements ISAFFields.Clear

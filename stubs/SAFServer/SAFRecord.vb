@@ -305,7 +305,10 @@ Namespace SAFServer
                 End If
                 Dim f As SAFField = CType(mFields(pIndex), SAFField)
                 If f IsNot Nothing AndAlso f.IsLink Then Return LinkedObject(f)
-                Return CurrentValue(pIndex)
+                Dim v As Object = CurrentValue(pIndex)
+                ' an integer field left empty reads 0 on a row, as the classes test it ("0" = none picked)
+                If v Is Nothing AndAlso f IsNot Nothing AndAlso (f.FType = 3 OrElse f.FType = 4) AndAlso CurrentRow() IsNot Nothing Then Return 0
+                Return v
             End Get
             Set(ByVal value As Object)
                 let_Field(pIndex, value)
