@@ -142,7 +142,7 @@ Public Class BPBalance
                 sSQL_AccFilter &= " AND EXISTS(SELECT * FROM BRAccountCatRel X WHERE A.ID=X.IDBRAccount AND X.IDBRAccountCat=" & CStr(.Field("IDBRAccountCat")) & ")"
             End If
 
-            sTmp = Trim(SAFServFunctions.GetTableFilter(mSAFConnect, "BRAccountCat", True, "", True, False))
+            sTmp = Trim(SAFServFunctions.GetTableFilter(mSAFConnect, "BRAccountCat", True, "", True, bInFilter))
             If sTmp <> "" Then
                 sSQL_AccFilter &= " AND (EXISTS(SELECT * FROM BRAccountCatRel X WHERE A.ID=X.IDBRAccount AND X.IDBRAccountCat IN(" & sTmp & "))" & If(bInFilter, " OR NOT EXISTS(SELECT * FROM BRAccountCatRel X WHERE A.ID=X.IDBRAccount)", "") & ")"
             End If
