@@ -400,7 +400,12 @@ Namespace SAFServer
         End Function
 
         Public Function Delete() As Boolean Implements ISAFObject.Delete
-            If mEdit IsNot Nothing Then CancelUpdate()
+            ' a record being added and not saved is only discarded, not the row that was current before AddNew
+            If mEdit IsNot Nothing Then
+                Dim adding As Boolean = mAdding
+                CancelUpdate()
+                If adding Then Return True
+            End If
             Dim id As Object = CurrentValue("ID")
             If id Is Nothing Then Return False
             Try

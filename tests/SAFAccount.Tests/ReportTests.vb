@@ -245,11 +245,12 @@ Public Class ReportTests
     <Fact>
     Public Sub LedgerOutsideTheLicenceFailsWithAMessageAndLeavesNothing()
         Using h As TestHost = Journal(False)
-            h.Server.Connect.Run("INSERT INTO BPGLedger (BeginDate, EndDate) VALUES ('2024-02-01 00:00:00', '2024-02-29 00:00:00')")
+            h.Server.Connect.Run("INSERT INTO BPGLedger (BeginDate, EndDate) VALUES ('2024-02-01 00:00:00', '2024-02-29 00:00:00'); INSERT INTO BPBalance (EndDate) VALUES ('2024-02-29 00:00:00')")
             Dim cb As New Callback
             Assert.Null(h.Exec("BPGLedger", "MakeReport", 1, "CallBack", cb).ParamsValue("Result"))
             Assert.Equal({"Mes_ReportError"}, cb.Messages)
-            Assert.Equal("0 0", Rows(h, "SELECT (SELECT COUNT(*) FROM BPBalance), (SELECT COUNT(*) FROM BPGLedgerRow)"))
+            ' the refused helper balance is discarded; the balance definition that was there stays
+            Assert.Equal("1 0", Rows(h, "SELECT (SELECT COUNT(*) FROM BPBalance), (SELECT COUNT(*) FROM BPGLedgerRow)"))
         End Using
     End Sub
 
