@@ -105,6 +105,8 @@ Namespace SAFServer
                     Dim id As Integer = If(args.Length > 4, CInt(args(4)), 0)
                     Dim p As ISAFParams = server.newISAFParams()
                     If id <> 0 Then p.ParamsValue("ID", "1") = id
+                    ' The command runs on the object opened at its record, as a client's open form holds it.
+                    If id <> 0 Then obj.Filter = "ID=" & id : obj.Init() : obj.Filter = ""
                     p.ParamsValue("CallBack") = New ConsoleCallback()
                     For Each a As String In args.Skip(5)
                         Dim eq As Integer = a.IndexOf("="c)
@@ -121,7 +123,11 @@ Namespace SAFServer
                 Case "delete"
                     Dim obj As ISAFObject = server.InitObject(args(2), "", "ID=" & CInt(args(3)), "")
                     If obj.EOF Then Console.WriteLine("Error: no " & args(2) & " " & args(3)) : Return 1
-                    If obj.Delete() Then Console.WriteLine("Deleted") : Return 0
+                    Try
+                        If obj.Delete() Then Console.WriteLine("Deleted") : Return 0
+                    Catch ex As Exception
+                        Console.WriteLine("Error: " & ex.Message) : Return 1
+                    End Try
                     Console.WriteLine("Error: " & ErrorText(obj))
                     Return 1
                 Case "sql"

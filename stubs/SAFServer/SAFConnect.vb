@@ -145,7 +145,8 @@ Namespace SAFServer
 
         Private Shared Function ColumnType(ByVal f As SAFField) As String
             Select Case f.FType
-                Case 3, 4, 11 : Return "INTEGER"
+                Case 3, 4 : Return "INTEGER"
+                Case 11 : Return "INTEGER DEFAULT 0"   ' a bit column reads 0 when an INSERT leaves it out
                 Case 5, 20 : Return "REAL"
                 Case 8 : Return "TEXT"
                 Case Else : Return "TEXT COLLATE NOCASE"
@@ -173,6 +174,7 @@ Namespace SAFServer
                 If Not cols.Contains(kv.Key) OrElse kv.Key.Equals("ID", StringComparison.OrdinalIgnoreCase) Then Continue For
                 Dim f As SAFField = CType(fields(kv.Key), SAFField)
                 If f IsNot Nothing AndAlso f.IsLink Then Continue For
+                If adding AndAlso kv.Value Is Nothing Then Continue For ' an unset value takes the column's default
                 names.Add(kv.Key)
                 p("@p" & p.Count) = kv.Value
             Next

@@ -333,7 +333,7 @@ Namespace SAFServer
             If mLinks.TryGetValue(f.Name, obj) Then Return obj
             Dim key As Object = CurrentValue(CStr(If(f.LinkProperty.Value, "ID")))
             Dim filter As String = If(key Is Nothing, "1=0", f.LinkQuery.Replace("<?>", SqlLiteral(key)))
-            obj = mConnect.Server.InitObject(f.LinkObject, "", filter, "")
+            obj = If(mConnect.Server.InitObject(f.LinkObject, "", filter, ""), mConnect.Server.NewObject(f.LinkObject))
             If f.LinkOrder <> "" Then obj.Order = f.LinkOrder : obj.Init()
             mLinks(f.Name) = obj
             Return obj

@@ -71,7 +71,8 @@ Namespace SAFServer
             End If
             If filter <> "" Then obj.Filter = filter
             If order <> "" Then obj.Order = order
-            obj.Init()
+            ' A source that cannot be opened (a wrong filter, an unknown column) gives Nothing.
+            If Not obj.Init() Then Return Nothing
             Return obj
         End Function
 
