@@ -174,6 +174,10 @@ Namespace SAFServer
                 Return False
             End Try
             mPos = 0
+            ' An object opened on a SELECT declares no fields: its columns stand as its fields (as a recordset's do).
+            If mType = "" AndAlso mFields.Count = 0 Then
+                For Each n As String In ColumnNames() : mFields.Add(New SAFField With {.Name = n}) : Next
+            End If
             Return True
         End Function
 
