@@ -166,7 +166,12 @@ Namespace SAFServer
         Public Function Init() As Boolean Implements ISAFObject.Init
             mEdit = Nothing : mAdding = False
             Try
-                mRows = mConnect.ReadRows(SelectText(), mFields)
+                Dim cols As List(Of String) = If(mType = "" AndAlso mFields.Count = 0, New List(Of String), Nothing)
+                mRows = mConnect.ReadRows(SelectText(), mFields, Nothing, cols)
+                ' a SELECT opened as it is has the result's columns as its fields
+                If cols IsNot Nothing Then
+                    For Each c As String In cols.Distinct(StringComparer.OrdinalIgnoreCase) : mFields.Add(New SAFField With {.Name = c}) : Next
+                End If
             Catch ex As Exception
                 mRows = New List(Of Dictionary(Of String, Object))
                 mPos = 0
@@ -250,7 +255,9 @@ Namespace SAFServer
             For Each r In mConnect.ReadRows("SELECT ID FROM (" & SelectText() & ") WHERE " & vFind, Nothing)
                 ids.Add(CStr(r("ID")))
             Next
-            Dim i As Integer = mRows.FindIndex(Function(r) r.ContainsKey("ID") AndAlso r("ID") IsNot Nothing AndAlso ids.Contains(CStr(r("ID"))))
+            Dim match As Predicate(Of Dictionary(Of String, Object)) = Function(r) r.ContainsKey("ID") AndAlso r("ID") IsNot Nothing AndAlso ids.Contains(CStr(r("ID")))
+            Dim i As Integer = mRows.FindIndex(match)
+            If i < 0 AndAlso ids.Count > 0 AndAlso Init() Then i = mRows.FindIndex(match) ' not opened yet (or the row came later): open the set
             Return GoTo_(If(i < 0, mRows.Count, i))
         End Function
 
@@ -326,6 +333,8 @@ Namespace SAFServer
                 mEdit = New Dictionary(Of String, Object)(mRows(mPos), StringComparer.OrdinalIgnoreCase)
                 mAdding = False
             End If
+            Dim f As ISAFField = mFields(pIndex)
+            If f IsNot Nothing AndAlso (f.FType = 10 OrElse f.FType = 12) AndAlso pValue IsNot Nothing AndAlso Not TypeOf pValue Is DBNull Then pValue = CStr(pValue) ' a text field holds text
             mEdit(pIndex) = If(TypeOf pValue Is DBNull, Nothing, pValue)
         End Sub
 
