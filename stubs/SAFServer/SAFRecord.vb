@@ -179,10 +179,6 @@ Namespace SAFServer
                 Return False
             End Try
             mPos = 0
-            ' An object opened on a SELECT declares no fields: its columns stand as its fields (as a recordset's do).
-            If mType = "" AndAlso mFields.Count = 0 Then
-                For Each n As String In ColumnNames() : mFields.Add(New SAFField With {.Name = n}) : Next
-            End If
             Return True
         End Function
 
@@ -346,7 +342,7 @@ Namespace SAFServer
             If mLinks.TryGetValue(f.Name, obj) Then Return obj
             Dim key As Object = CurrentValue(CStr(If(f.LinkProperty.Value, "ID")))
             Dim filter As String = If(key Is Nothing, "1=0", f.LinkQuery.Replace("<?>", SqlLiteral(key)))
-            obj = If(mConnect.Server.InitObject(f.LinkObject, "", filter, ""), mConnect.Server.NewObject(f.LinkObject))
+            obj = mConnect.Server.InitObject(f.LinkObject, "", filter, "")
             If f.LinkOrder <> "" Then obj.Order = f.LinkOrder : obj.Init()
             mLinks(f.Name) = obj
             Return obj

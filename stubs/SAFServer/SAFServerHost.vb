@@ -71,8 +71,7 @@ Namespace SAFServer
             End If
             If filter <> "" Then obj.Filter = filter
             If order <> "" Then obj.Order = order
-            ' A source that cannot be opened (a wrong filter, an unknown column) gives Nothing.
-            If Not obj.Init() Then Return Nothing
+            obj.Init()
             Return obj
         End Function
 

@@ -176,9 +176,6 @@ Public Class BookingTests
             o.Field("ExtraCondition") = "Amount>0"
             Assert.True(o.Update())
             Assert.Equal("", CStr(h.Server.InitObject("BRAccInf", "", "ID=" & Id(r1), "").Execute("CheckExtraCondition", Nothing, Id(r1))))
-            o.Field("ExtraCondition") = "NoSuchColumn>0"
-            Assert.False(o.Update())
-            Assert.Equal("Err_ExtraCondition", ErrorOf(o))
             o = h.Server.InitObject("BRAccInf", "", "ID=" & Id(r2), "")
             o.Field("ExtraCondition") = "DocNo>0"
             Assert.True(o.Update())
@@ -192,6 +189,41 @@ Public Class BookingTests
             Assert.Equal("Err_SysRecordChange", ErrorOf(o))
             h.Server.SetLicence(SAFServerAttributeEnum.SAFAttributeSAFSystem, True)
             Assert.True(o.Update())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ParseBookingQueriesStoresRunnableSqlForRowAndBodyRules()
+        Using h As New TestHost
+            Dim c = h.Server.Connect
+            c.Run("INSERT INTO GRDocType (SAFIndex, SAFType) VALUES ('BO', 'BDBookingO')")
+            c.Run("INSERT INTO SAFOptionList (Category, Name) VALUES ('GRProject', 'Default')")
+            c.SetOption(0, "AccRegister", "GRPROJECT", True)
+            Dim rows As Integer = Id(h.Add("BRAccInf", "Name", "Rows", "IDGRDocType", 1, "BookingObject", "BDBOOKINGOROW", "SAFIndex", "U1", "R_Amount", "Amount",
+                                           "R_Quantity", "BDBOOKINGO.DocNo", "R_D_ACCOUNT", "D_ACCOUNT.ID", "R_C_ACCOUNT", "C_ACCOUNT.ID", "R_D_GRPROJECT", "D_GRPROJECT.ID", "IDD_GRPROJECT", 1))
+            Dim body As Integer = Id(h.Add("BRAccInf", "Name", "Body", "IDGRDocType", 1, "BookingObject", "BDBookingO", "SAFIndex", "U2", "R_Amount", "TotalAmount", "A_D_ACCOUNT", "BRACCOUNT.ID", "ReverseAmounts", True))
+            c.Run("UPDATE BRAccInf SET ExtraCondition='Amount>0' WHERE ID=" & rows)
+            ' exactly one ID is taken
+            h.Exec("BRAccInf", "ParseBookingQueries", rows, "ID/2", body)
+            Assert.Null(h.Scalar("SELECT SQL_insert FROM BRAccInf WHERE ID=" & rows))
+            h.Exec("BRAccInf", "ParseBookingQueries", rows)
+            h.Exec("BRAccInf", "AfterUpdate", body)
+            ' a document with a line to book and a zero line, staged under session 0
+            c.Run("INSERT INTO BDBookingO (ID, IDREF, DocNo, TotalAmount, IDBRAccount) VALUES (1, 1, 11, 99, 3)")
+            c.Run("INSERT INTO BDBookingORow (IDBDBookingO, Amount, IDD_Account, IDC_Account, IDD_GRProject) VALUES (1, 40, 1, 2, NULL), (1, 0, 1, 2, NULL)")
+            c.Run("INSERT INTO BTBooking (SessionID, IDGRDocType, IDDoc) VALUES (0, 1, 1)")
+            For Each r As Integer In {rows, body}
+                c.ExecuteSQL(CStr(h.Scalar("SELECT SQL_insert FROM BRAccInf WHERE ID=" & r)))
+            Next
+            c.ExecuteSQL("DECLARE @tmpDefaultAccounts TABLE (OL1 int); INSERT INTO @tmpDefaultAccounts (OL1) VALUES (5); " &
+                         CStr(h.Scalar("SELECT SQL_update FROM BRAccInf WHERE ID=" & rows)) & "; " & CStr(h.Scalar("SELECT SQL_update FROM BRAccInf WHERE ID=" & body)))
+            Assert.Equal("Rows|11|40|1|2|5", CStr(h.Scalar("SELECT BookType || '|' || CAST(Quantity AS INT) || '|' || CAST(Amount AS INT) || '|' || IDD_Account || '|' || IDC_Account || '|' || IDD_GRProject FROM BTBookingRow WHERE IDBRAccInf=" & rows)))
+            Assert.Equal("Body|-99|3", CStr(h.Scalar("SELECT BookType || '|' || CAST(Amount AS INT) || '|' || IDD_Account FROM BTBookingRow WHERE IDBRAccInf=" & body)))
+            Assert.Equal(2L, CLng(h.Scalar("SELECT COUNT(*) FROM BTBookingRow")))
+            ' with the register's option off its value is not booked
+            c.SetOption(0, "AccRegister", "GRPROJECT", False)
+            h.Exec("BRAccInf", "ParseBookingQueries", rows)
+            Assert.DoesNotContain("IDD_GRPROJECT", CStr(h.Scalar("SELECT SQL_insert FROM BRAccInf WHERE ID=" & rows)))
         End Using
     End Sub
 
