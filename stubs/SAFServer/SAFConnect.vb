@@ -86,10 +86,13 @@ Namespace SAFServer
         End Function
 
         ''' <summary>Reads rows of a T-SQL SELECT, typed by the fields the class declares (else by the stored value).</summary>
-        Public Function ReadRows(ByVal sql As String, ByVal fields As SAFFields, Optional ByVal params As Dictionary(Of String, Object) = Nothing) As List(Of Dictionary(Of String, Object))
+        Public Function ReadRows(ByVal sql As String, ByVal fields As SAFFields, Optional ByVal params As Dictionary(Of String, Object) = Nothing, Optional ByVal columns As List(Of String) = Nothing) As List(Of Dictionary(Of String, Object))
             Dim res As New List(Of Dictionary(Of String, Object))
             Using cmd As SqliteCommand = Command(TSqlBridge.ToSqlite(sql), params)
                 Using rd As SqliteDataReader = cmd.ExecuteReader()
+                    If columns IsNot Nothing Then ' the result's columns, even when it has no rows
+                        For i As Integer = 0 To rd.FieldCount - 1 : columns.Add(rd.GetName(i)) : Next
+                    End If
                     While rd.Read()
                         Dim row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                         For i As Integer = 0 To rd.FieldCount - 1
@@ -145,7 +148,8 @@ Namespace SAFServer
 
         Private Shared Function ColumnType(ByVal f As SAFField) As String
             Select Case f.FType
-                Case 3, 4, 11 : Return "INTEGER"
+                Case 3, 4 : Return "INTEGER"
+                Case 11 : Return "INTEGER DEFAULT 0"   ' a bit column reads 0 when an INSERT leaves it out
                 Case 5, 20 : Return "REAL"
                 Case 8 : Return "TEXT"
                 Case Else : Return "TEXT COLLATE NOCASE"
@@ -173,6 +177,7 @@ Namespace SAFServer
                 If Not cols.Contains(kv.Key) OrElse kv.Key.Equals("ID", StringComparison.OrdinalIgnoreCase) Then Continue For
                 Dim f As SAFField = CType(fields(kv.Key), SAFField)
                 If f IsNot Nothing AndAlso f.IsLink Then Continue For
+                If adding AndAlso kv.Value Is Nothing Then Continue For ' an unset value takes the column's default
                 names.Add(kv.Key)
                 p("@p" & p.Count) = kv.Value
             Next
