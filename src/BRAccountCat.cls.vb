@@ -49,7 +49,7 @@ Imports Mellaria.SAF.ServFunctions
                     mySAFRecordSet = mSAFConnect.Parent.InitObject("select top 1 A.ID" & nameCatRel & ", B.Category" & vbCrLf & _
                                                                   "from " & nameCatRel & "CatRel A with (nolock) inner join " & nameCatRel & "Cat B with (nolock) on A.ID" & nameCatRel & "Cat=B.ID" & vbCrLf & _
                                                                    "where B.Category=N'" & Replace(Trim(CStr(mData.Field("Category"))), "'", "''") & "'" & vbCrLf & _
-                                                                   "      and A.ID" & nameCatRel & " in (select ID" & nameCatRel & " from " & nameCatRel & "CatRel where ID" & nameCatRel & "Cat=" & CStr(mData.Field("ID")) & ")" & vbCrLf & _
+                                                                   "      and A.ID" & nameCatRel & " in (select ID" & nameCatRel & " from " & nameCatRel & "CatRel where ID" & nameCatRel & "Cat=" & CStr(Val(mData.Field("ID"))) & ")" & vbCrLf & _
                                                                    "group by A.ID" & nameCatRel & ", B.Category" & vbCrLf & _
                                                                    "having Count(*)>1", "", "", "", Mellaria.SAF.SAFTypeLibNET.SAFRecordSetType.SAF_RECORDSET_READONLY)
                     If mySAFRecordSet.EOF = False Then

@@ -59,6 +59,7 @@ Namespace SAFServer
         End Function
 
         Sub PrintRows(ByVal obj As ISAFObject)
+            If obj Is Nothing Then Console.WriteLine("Error: can't be opened") : Return
             Dim rec As SAFRecord = TryCast(obj, SAFRecord)
             Dim names As New List(Of String)
             For Each f As ISAFField In obj.Fields
@@ -132,7 +133,7 @@ Namespace SAFServer
                     Return 0
                 Case "delete"
                     Dim obj As ISAFObject = server.InitObject(args(2), "", "ID=" & CInt(args(3)), "")
-                    If obj.EOF Then Console.WriteLine("Error: no " & args(2) & " " & args(3)) : Return 1
+                    If obj Is Nothing OrElse obj.EOF Then Console.WriteLine("Error: no " & args(2) & " " & args(3)) : Return 1
                     Try
                         If obj.Delete() Then Console.WriteLine("Deleted") : Return 0
                     Catch ex As Exception

@@ -60,7 +60,7 @@ Namespace SAFServer
             Return rec
         End Function
 
-        ''' <summary>Opens a type's rows (with filter and order) or a SELECT as it is.</summary>
+        ''' <summary>Opens a type's rows (with filter and order) or a SELECT as it is; Nothing when it can't be opened.</summary>
         Public Function InitObject(ByVal source As String, Optional ByVal order As String = "", Optional ByVal filter As String = "", Optional ByVal extra As String = "", Optional ByVal rsType As Object = Nothing) As ISAFObject Implements ISAFServer.InitObject
             Dim obj As ISAFObject
             If source.TrimStart().StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) Then
@@ -71,7 +71,8 @@ Namespace SAFServer
             End If
             If filter <> "" Then obj.Filter = filter
             If order <> "" Then obj.Order = order
-            obj.Init()
+            ' A source that can't be opened (a bad SELECT or filter) gives Nothing, as the callers test.
+            If Not obj.Init() Then Return Nothing
             Return obj
         End Function
 
