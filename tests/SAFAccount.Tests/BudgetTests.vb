@@ -148,7 +148,7 @@ Public Class BudgetTests
             h.Exec("BQBudget", "MakeQuery", 1, "IDBPBudget", 5)
             Assert.Equal("1|3", Rows(h, "SELECT COUNT(*) FROM BPBudgetRow WHERE IDBPBudget IN (1, 5) GROUP BY IDBPBudget ORDER BY IDBPBudget").Replace(";", "|"))
             ' the budget's list and the caller's filter narrow the actuals; REF swaps base and reference amounts
-            Dim l As Integer = CInt(h.Add("BQList", "Code", "BIG", "Name", "Big").Field("ID"))
+            h.Add("BQList", "Code", "BIG", "Name", "Big")
             Sql(h, "INSERT INTO BQListRow (IDBQList, SortNo, Field, Condition, Argument) VALUES (1, 1, 'Amount', '>', '40')")
             Sql(h, "UPDATE BQBudget SET IDBQList = 1")
             h.Exec("BQBudget", "MakeQuery", 1, "IDBPBudget", 5, "Filter", "<ROW_ALIAS>.Amount < 150", "RptCurMode", "REF")
