@@ -29,7 +29,20 @@ Namespace SAFServer
                         If cb.MsgBox(1001, n & " documents are not booked. Continue?", 4 + 32) = 7 Then params.ParamsValue("CancelReport") = True
                     End If
                     Return True
-                Case "DocUpdate", "AfterUpdate"
+                Case "DocUpdate"
+                    ' A new document gets its GDocument row first and takes that ID (and IDREF): ID = IDREF = GDocument.ID.
+                    Dim doc As ISAFObject = TryCast(params.ParamsValue("DocObj"), ISAFObject)
+                    If doc IsNot Nothing AndAlso CLng(If(doc.Field("ID"), 0)) = 0 Then
+                        Dim cols() As String = {"DocDate", "DealDate", "Description", "SourceDocNo", "IDGRCurrency", "ExchangeRate", "ExchangeRateRef"}
+                        Dim p As New Dictionary(Of String, Object) From {{"@RefType", If(doc.Field("RefType"), doc.Parent?.SAFType)}}
+                        For Each c As String In cols : p("@" & c) = doc.Field(c) : Next
+                        Connect.Run("INSERT INTO GDocument (RefType, " & String.Join(", ", cols) & ") VALUES (" & String.Join(", ", p.Keys) & ")", p)
+                        Dim id As Object = Connect.ReadRows("SELECT last_insert_rowid() AS ID", Nothing)(0)("ID")
+                        doc.Field("ID") = id
+                        If doc.Fields.Item("IDREF") IsNot Nothing Then doc.Field("IDREF") = id
+                    End If
+                    Return True
+                Case "AfterUpdate"
                     Return True
             End Select
             Return MyBase.Execute(name, params, pID)

@@ -2,6 +2,7 @@
 '   dotnet run --project stubs/SAFServer -- <db> add <Type> Field=Value ...
 '   ... <db> exec <Type> <Command> <ID> [Key=Value ...]   (a key path is written with "/", e.g. SumFields/1/Name=Amount)
 '   ... <db> list <Type|SELECT> [filter]  |  <db> delete <Type> <ID>  |  <db> sql "<statement>"
+Imports System.Text.RegularExpressions
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFTypeLibNET
 
@@ -28,9 +29,12 @@ Namespace SAFServer
             End Select
         End Function
 
-        Public Function InputBox(ByVal id As Integer, ByVal prompt As String, Optional ByVal title As String = "", Optional ByVal defaultValue As String = "") As String Implements ISAFCallback.InputBox
-            Console.WriteLine("[input] " & prompt & " -> " & defaultValue)
-            Return defaultValue
+        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
+            For Each e As ISAFParams In params
+                If e.Exists("DefaultValue") Then e.Value = e.ParamsValue("DefaultValue")
+                Console.WriteLine("[input] " & e.Name & " -> " & Show(e.Value))
+            Next
+            Return True
         End Function
     End Class
 
@@ -89,8 +93,11 @@ Namespace SAFServer
             Select Case args(1).ToLowerInvariant()
                 Case "add"
                     Dim obj As ISAFObject = server.NewObject(args(2))
+                    ' "?<filter>" opens the type's rows first (as a form shows a document's rows), e.g. ?IDBDBookingO=1
+                    Dim open As String = args.Skip(3).FirstOrDefault(Function(a) a.StartsWith("?"))
+                    If open IsNot Nothing Then obj = server.InitObject(args(2), "", open.Substring(1), "")
                     obj.AddNew()
-                    For Each a As String In args.Skip(3)
+                    For Each a As String In args.Skip(3).Where(Function(x) Not x.StartsWith("?"))
                         Dim eq As Integer = a.IndexOf("="c)
                         obj.Field(a.Substring(0, eq)) = ParseValue(a.Substring(eq + 1))
                     Next
@@ -108,7 +115,10 @@ Namespace SAFServer
                     p.ParamsValue("CallBack") = New ConsoleCallback()
                     For Each a As String In args.Skip(5)
                         Dim eq As Integer = a.IndexOf("="c)
-                        p.ParamsValue(a.Substring(0, eq).Split("/"c)) = ParseValue(a.Substring(eq + 1))
+                        Dim v As String = a.Substring(eq + 1)
+                        ' "@<Type>:<ID>" hands the command that record, opened (e.g. OB=@BDBookingORow:2)
+                        Dim ref As Match = Regex.Match(v, "^@(\w+):(\d+)$")
+                        p.ParamsValue(a.Substring(0, eq).Split("/"c)) = If(ref.Success, server.InitObject(ref.Groups(1).Value, "", "ID=" & ref.Groups(2).Value, ""), ParseValue(v))
                     Next
                     Dim res As Object = obj.Execute(args(3), p, id)
                     Console.WriteLine("Result: " & Show(res))
@@ -121,7 +131,11 @@ Namespace SAFServer
                 Case "delete"
                     Dim obj As ISAFObject = server.InitObject(args(2), "", "ID=" & CInt(args(3)), "")
                     If obj.EOF Then Console.WriteLine("Error: no " & args(2) & " " & args(3)) : Return 1
-                    If obj.Delete() Then Console.WriteLine("Deleted") : Return 0
+                    Try
+                        If obj.Delete() Then Console.WriteLine("Deleted") : Return 0
+                    Catch ex As Exception
+                        Console.WriteLine("Error: " & ex.Message) : Return 1
+                    End Try
                     Console.WriteLine("Error: " & ErrorText(obj))
                     Return 1
                 Case "sql"

@@ -123,7 +123,7 @@ Namespace SAFServer
         Public Property Attributes(ByVal index As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
             Get
                 Dim v As Object = Nothing
-                mAttributes.TryGetValue(CInt(index), v)
+                If Not mAttributes.TryGetValue(CInt(index), v) AndAlso index = ISAFObjectAttributeEnum.safObjIsModified Then Return mEdit IsNot Nothing
                 Return v
             End Get
             Set(ByVal value As Object)

@@ -102,7 +102,9 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     Public Interface ISAFCallback
         Function Notify(ByVal id As Integer, ByVal kind As Integer, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Boolean
         Function MsgBox(ByVal id As Integer, ByVal text As String, Optional ByVal style As Integer = 0, Optional ByVal title As String = "", Optional ByVal helpFile As String = "", Optional ByVal helpContext As Integer = 0) As Integer
-        Function InputBox(ByVal id As Integer, ByVal prompt As String, Optional ByVal title As String = "", Optional ByVal defaultValue As String = "") As String
+        ' A dialog over params: each entry is a caption with its value ("DefaultValue", "DateFormat" sub-keys; an
+        ' array value is a choice list); the answers are written back into the entries. False when cancelled.
+        Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean
     End Interface
 
 End Namespace
