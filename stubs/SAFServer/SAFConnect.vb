@@ -86,10 +86,13 @@ Namespace SAFServer
         End Function
 
         ''' <summary>Reads rows of a T-SQL SELECT, typed by the fields the class declares (else by the stored value).</summary>
-        Public Function ReadRows(ByVal sql As String, ByVal fields As SAFFields, Optional ByVal params As Dictionary(Of String, Object) = Nothing) As List(Of Dictionary(Of String, Object))
+        Public Function ReadRows(ByVal sql As String, ByVal fields As SAFFields, Optional ByVal params As Dictionary(Of String, Object) = Nothing, Optional ByVal columns As List(Of String) = Nothing) As List(Of Dictionary(Of String, Object))
             Dim res As New List(Of Dictionary(Of String, Object))
             Using cmd As SqliteCommand = Command(TSqlBridge.ToSqlite(sql), params)
                 Using rd As SqliteDataReader = cmd.ExecuteReader()
+                    If columns IsNot Nothing Then
+                        For i As Integer = 0 To rd.FieldCount - 1 : columns.Add(rd.GetName(i)) : Next
+                    End If
                     While rd.Read()
                         Dim row As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
                         For i As Integer = 0 To rd.FieldCount - 1

@@ -166,7 +166,12 @@ Namespace SAFServer
         Public Function Init() As Boolean Implements ISAFObject.Init
             mEdit = Nothing : mAdding = False
             Try
-                mRows = mConnect.ReadRows(SelectText(), mFields)
+                ' a recordset over a SELECT has a field for each column it reads
+                Dim cols As List(Of String) = If(mType = "" AndAlso mParent Is Nothing AndAlso mFields.Count = 0, New List(Of String), Nothing)
+                mRows = mConnect.ReadRows(SelectText(), mFields, Nothing, cols)
+                If cols IsNot Nothing Then
+                    For Each c As String In cols.Distinct(StringComparer.OrdinalIgnoreCase) : mFields.Add(New SAFField With {.Name = c}) : Next
+                End If
             Catch ex As Exception
                 mRows = New List(Of Dictionary(Of String, Object))
                 mPos = 0

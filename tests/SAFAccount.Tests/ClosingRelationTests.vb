@@ -44,4 +44,24 @@ Public Class ClosingRelationTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CreateBQClosingRelationAsksBeforeOverwritingRows()
+        Using h As New TestHost
+            Dim id As Integer = CInt(h.Add("BDBookingO", "DocNo", 1).Field("ID"))
+            BookingOrderTests.AddRow(h, id, "Amount", 1)
+            BookingOrderTests.AddRow(h, id, "Amount", 2)
+            Dim cb As New BookingOrderTests.TestCallback With {.Answer = 7}
+            Assert.Null(h.Exec("BDBookingO", "CreateBQClosingRelation", id, "CallBack", cb).ParamsValue("Result"))
+            Assert.Single(cb.Messages)
+            ' Yes: the relation's dialog is behind the licence check; the order is after-updated all the same
+            cb.Answer = 6
+            Dim p As ISAFParams = h.Exec("BDBookingO", "CreateBQClosingRelation", id, "CallBack", cb)
+            Assert.True(CBool(p.ParamsValue("Result")))
+            Assert.Equal(id, CInt(p.ParamsValue("ReturnID")))
+            Assert.True(CBool(p.ParamsValue("NoCostUpdate")))
+            Assert.Equal(3, cb.Messages.Count)
+            Assert.Equal(2, CInt(h.Scalar("SELECT COUNT(*) FROM BDBookingORow")))
+        End Using
+    End Sub
+
 End Class
