@@ -90,7 +90,7 @@ Namespace SAFServer
             Dim res As New List(Of Dictionary(Of String, Object))
             Using cmd As SqliteCommand = Command(TSqlBridge.ToSqlite(sql), params)
                 Using rd As SqliteDataReader = cmd.ExecuteReader()
-                    If columns IsNot Nothing Then
+                    If columns IsNot Nothing Then ' the result's columns, even when it has no rows
                         For i As Integer = 0 To rd.FieldCount - 1 : columns.Add(rd.GetName(i)) : Next
                     End If
                     While rd.Read()

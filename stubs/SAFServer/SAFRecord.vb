@@ -166,9 +166,9 @@ Namespace SAFServer
         Public Function Init() As Boolean Implements ISAFObject.Init
             mEdit = Nothing : mAdding = False
             Try
-                ' a recordset over a SELECT has a field for each column it reads
-                Dim cols As List(Of String) = If(mType = "" AndAlso mParent Is Nothing AndAlso mFields.Count = 0, New List(Of String), Nothing)
+                Dim cols As List(Of String) = If(mType = "" AndAlso mFields.Count = 0, New List(Of String), Nothing)
                 mRows = mConnect.ReadRows(SelectText(), mFields, Nothing, cols)
+                ' a SELECT opened as it is has the result's columns as its fields
                 If cols IsNot Nothing Then
                     For Each c As String In cols.Distinct(StringComparer.OrdinalIgnoreCase) : mFields.Add(New SAFField With {.Name = c}) : Next
                 End If
