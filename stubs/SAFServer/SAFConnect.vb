@@ -162,7 +162,8 @@ Namespace SAFServer
             If cols.Count = 0 Then Run("CREATE TABLE [" & table & "] (ID INTEGER PRIMARY KEY AUTOINCREMENT)") : cols.Add("ID")
             For Each f As SAFField In fields.List
                 If f.IsLink OrElse cols.Contains(f.Name) Then Continue For
-                Run("ALTER TABLE [" & table & "] ADD COLUMN [" & f.Name & "] " & ColumnType(f))
+                ' the system flags read 0 on a row an INSERT leaves them out of
+                Run("ALTER TABLE [" & table & "] ADD COLUMN [" & f.Name & "] " & ColumnType(f) & If(f.Name.Equals("SYS_FLAGS", StringComparison.OrdinalIgnoreCase), " DEFAULT 0", ""))
                 cols.Add(f.Name)
             Next
         End Sub
