@@ -1,5 +1,8 @@
 Imports Mellaria.SAF.SAFAccount
 
+' SAFQuery (list queries) and UIStrings keep their state in modules: tests that run them must not run side by side.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Closing relations (BQClosingRelation, BQClosingRelationRow), their formula parser (BQExprParser) and the
 ''' order's CreateBQClosingRelation.</summary>
 Public Class ClosingRelationTests
