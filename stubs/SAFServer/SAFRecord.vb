@@ -310,7 +310,10 @@ Namespace SAFServer
                 End If
                 Dim f As SAFField = CType(mFields(pIndex), SAFField)
                 If f IsNot Nothing AndAlso f.IsLink Then Return LinkedObject(f)
-                Return CurrentValue(pIndex)
+                Dim v As Object = CurrentValue(pIndex)
+                ' an integer field left empty reads 0 on a row, as the classes test it ("0" = none picked)
+                If v Is Nothing AndAlso f IsNot Nothing AndAlso (f.FType = 3 OrElse f.FType = 4) AndAlso CurrentRow() IsNot Nothing Then Return 0
+                Return v
             End Get
             Set(ByVal value As Object)
                 let_Field(pIndex, value)
@@ -329,6 +332,8 @@ Namespace SAFServer
                 mEdit = New Dictionary(Of String, Object)(mRows(mPos), StringComparer.OrdinalIgnoreCase)
                 mAdding = False
             End If
+            Dim f As ISAFField = mFields(pIndex)
+            If f IsNot Nothing AndAlso (f.FType = 10 OrElse f.FType = 12) AndAlso pValue IsNot Nothing AndAlso Not TypeOf pValue Is DBNull Then pValue = CStr(pValue) ' a text field holds text
             mEdit(pIndex) = If(TypeOf pValue Is DBNull, Nothing, pValue)
         End Sub
 
@@ -402,7 +407,12 @@ Namespace SAFServer
         End Function
 
         Public Function Delete() As Boolean Implements ISAFObject.Delete
-            If mEdit IsNot Nothing Then CancelUpdate()
+            ' a record being added and not saved is only discarded, not the row that was current before AddNew
+            If mEdit IsNot Nothing Then
+                Dim adding As Boolean = mAdding
+                CancelUpdate()
+                If adding Then Return True
+            End If
             Dim id As Object = CurrentValue("ID")
             If id Is Nothing Then Return False
             Try
