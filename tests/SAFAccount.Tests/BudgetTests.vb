@@ -1,7 +1,3 @@
-' SAFQuery (list queries, which budget and statement queries run) keeps its state in a module: tests that run it must
-' not run side by side (issue 7's branch sets the same; one of the two goes when both are merged).
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>Budgets (issue 11): BQBudget with its rows BQBudgetRow, formulas, the budget query, the report BPBudget.</summary>
 Public Class BudgetTests
 
@@ -16,8 +12,8 @@ Public Class BudgetTests
             Texts.Add(text)
             Return 1
         End Function
-        Public Function InputBox(ByVal id As Integer, ByVal prompt As String, Optional ByVal title As String = "", Optional ByVal defaultValue As String = "") As String Implements ISAFCallback.InputBox
-            Return defaultValue
+        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
+            Return True
         End Function
     End Class
 
