@@ -103,6 +103,7 @@ AssignAndExit:
             ISAFObject_CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.saNativeDirtyFlag) = False
             mData.Attributes(ISAFObjectAttributeEnum.saErrorDescription) = iResult
+            mErrorDescription = iResult
             Exit Function
         End If
 
@@ -828,7 +829,7 @@ AssignAndExit:
                             iMessage = SStr(str_ErrFormulaError)
                             If pScript.Error.Line > 0 Then
                                 r = Split(iScript, vbCrLf)
-                                iMessage = iMessage & ": " & Replace(r(pScript.Error.Line - 1), vbTab, "")
+                                iMessage = iMessage & Replace(r(pScript.Error.Line - 1), vbTab, "")
                             End If
                             pCallBack.MsgBox(1001, iMessage, MsgBoxStyle.Exclamation)
                         End If
@@ -964,7 +965,7 @@ AssignAndExit:
                             s = SStr(str_ErrFormulaError)
                             If pScript.Error.Line > 0 Then
                                 r = Split(iScript, vbCrLf)
-                                s = s & ": " & Replace(r(pScript.Error.Line - 1), vbTab, "")
+                                s = s & Replace(r(pScript.Error.Line - 1), vbTab, "")
                             End If
                             pCallBack.MsgBox(1001, s, MsgBoxStyle.Exclamation)
                         End If

@@ -188,7 +188,7 @@ Public Class BQStatmCondition
 
         ' This always runs, after any re-encoding. The base structure upgrade happens whether or
         ' not codes were rewritten.
-        mData.Execute("UpdateTableStruc", pParams, 0)
+        UpdateTableStruc = mData.Execute("UpdateTableStruc", pParams, 0)
     End Function
 
     Private Function Execute(ByVal name As String, Optional ByRef params As SAFParamsTypeLib.ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements SAFTypeLibNET.ISAFObject.Execute

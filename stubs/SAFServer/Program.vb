@@ -4,6 +4,7 @@
 '   ... <db> list <Type|SELECT> [filter]  |  <db> delete <Type> <ID>  |  <db> sql "<statement>"
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFTypeLibNET
+Imports System.Text.RegularExpressions
 
 Namespace SAFServer
 
@@ -117,7 +118,10 @@ Namespace SAFServer
                     p.ParamsValue("CallBack") = New ConsoleCallback()
                     For Each a As String In args.Skip(5)
                         Dim eq As Integer = a.IndexOf("="c)
-                        p.ParamsValue(a.Substring(0, eq).Split("/"c)) = ParseValue(a.Substring(eq + 1))
+                        Dim v As Object = ParseValue(a.Substring(eq + 1))
+                        Dim r As Match = Regex.Match(CStr(v), "^@(\w+):(\d+)$") ' @Type:ID hands that record (e.g. OB=@BQStatementRow:2)
+                        If r.Success Then v = server.InitObject(r.Groups(1).Value, "", "ID=" & r.Groups(2).Value)
+                        p.ParamsValue(a.Substring(0, eq).Split("/"c)) = v
                     Next
                     Dim res As Object = obj.Execute(args(3), p, id)
                     Console.WriteLine("Result: " & Show(res))
