@@ -1,3 +1,7 @@
+' SAFQuery (the list-query engine that statements, budgets and reports run) keeps its state in a module, as under the
+' host's single thread: tests of the project run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Financial statements: the definition (BQStatement, BQStatementRow, BQStatmCondition), its computation
 ''' into BPStatmAmount and the statement report (BPStatement).</summary>
 Public Class StatementTests
