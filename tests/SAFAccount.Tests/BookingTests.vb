@@ -12,8 +12,8 @@ Public Class BookingTests
         Public Function MsgBox(ByVal id As Integer, ByVal text As String, Optional ByVal style As Integer = 0, Optional ByVal title As String = "", Optional ByVal helpFile As String = "", Optional ByVal helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
             Return 1
         End Function
-        Public Function InputBox(ByVal id As Integer, ByVal prompt As String, Optional ByVal title As String = "", Optional ByVal defaultValue As String = "") As String Implements ISAFCallback.InputBox
-            Return defaultValue
+        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
+            Return True
         End Function
     End Class
 

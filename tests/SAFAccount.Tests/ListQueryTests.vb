@@ -14,8 +14,8 @@ Public Class ListQueryTests
             Texts.Add(text)
             Return 1
         End Function
-        Public Function InputBox(ByVal id As Integer, ByVal prompt As String, Optional ByVal title As String = "", Optional ByVal defaultValue As String = "") As String Implements ISAFCallback.InputBox
-            Return defaultValue
+        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
+            Return True
         End Function
     End Class
 

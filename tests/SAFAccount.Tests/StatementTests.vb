@@ -1,7 +1,3 @@
-' SAFQuery (the list-query engine that statements, budgets and reports run) keeps its state in a module, as under the
-' host's single thread: tests of the project run one after another.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>Financial statements: the definition (BQStatement, BQStatementRow, BQStatmCondition), its computation
 ''' into BPStatmAmount and the statement report (BPStatement).</summary>
 Public Class StatementTests
@@ -17,8 +13,8 @@ Public Class StatementTests
             Texts.Add(text)
             Return 1
         End Function
-        Public Function InputBox(ByVal id As Integer, ByVal prompt As String, Optional ByVal title As String = "", Optional ByVal defaultValue As String = "") As String Implements ISAFCallback.InputBox
-            Return defaultValue
+        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
+            Return True
         End Function
     End Class
 
