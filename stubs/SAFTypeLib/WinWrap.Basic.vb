@@ -225,6 +225,7 @@ Namespace WinWrap.Basic
                 Expect(")")
                 Return n
             End If
+            If t.Kind <> "i"c OrElse Reserved.Contains(t.Text) Then Throw Fail("Expected: expression")
             Return Postfix()
         End Function
 
@@ -423,11 +424,18 @@ Namespace WinWrap.Basic
             Do While TypeOf ex Is TargetInvocationException AndAlso ex.InnerException IsNot Nothing
                 ex = ex.InnerException
             Loop
-            If TypeOf ex Is BasicException Then Return ex
-            If TypeOf ex Is DivideByZeroException Then Return New BasicException("Division by zero")
-            If TypeOf ex Is OverflowException Then Return New BasicException("Overflow")
-            If TypeOf ex Is InvalidCastException OrElse TypeOf ex Is FormatException Then Return New BasicException("Type mismatch")
-            Return New BasicException(ex.Message)
+            Dim be As BasicException = TryCast(ex, BasicException)
+            If be Is Nothing Then
+                be = New BasicException(ex.Message)
+                If TypeOf ex Is DivideByZeroException Then be = New BasicException("Division by zero")
+                If TypeOf ex Is OverflowException Then be = New BasicException("Overflow")
+                If TypeOf ex Is InvalidCastException OrElse TypeOf ex Is FormatException Then be = New BasicException("Type mismatch")
+            End If
+            If be.Line = 0 AndAlso ex.Data.Contains("Line") Then
+                be.Line = CInt(ex.Data("Line"))
+                be.Col = CInt(ex.Data("Col"))
+            End If
+            Return be
         End Function
 
         ' ---- Compiling ---------------------------------------------------------------------------------------------
@@ -448,7 +456,9 @@ Namespace WinWrap.Basic
                     If part.Count = 0 Then Continue For
                     Dim ps As New Parser(part, ln)
                     If cur IsNot Nothing Then
-                        If ps.Accept("End") Then
+                        If Array.Exists({"Public", "Private", "Friend", "Function", "Sub"}, Function(w) String.Equals(w, part(0).Text, StringComparison.OrdinalIgnoreCase)) Then
+                            Throw New BasicException("Expected: End " & If(cur.IsFunction, "Function", "Sub"), ln, part(0).Col)
+                        ElseIf ps.Accept("End") Then
                             ps.Expect(If(cur.IsFunction, "Function", "Sub"))
                             ps.EndOfStatement()
                             cur = Nothing
@@ -547,11 +557,7 @@ Namespace WinWrap.Basic
                 If v Is InProgress Then Throw New BasicException("Out of stack space: " & p.Name & " depends on itself")
                 Return v
             End If
-            Try
-                RuntimeHelpers.EnsureSufficientExecutionStack()
-            Catch ex As InsufficientExecutionStackException
-                Throw New BasicException("Out of stack space")
-            End Try
+            If Not RuntimeHelpers.TryEnsureSufficientExecutionStack() Then Throw New BasicException("Out of stack space")
             mCalls = (mCalls + 1) Mod 1000
             If mCalls = 0 Then RaiseEvent DoEvents()
             Dim f As New Frame
@@ -562,11 +568,12 @@ Namespace WinWrap.Basic
                 f.Vars(p.Params(i)) = args(i)
             Next
             If p.Pure Then mMemo(p) = InProgress
+            Dim done As Boolean
             Try
                 Exec(p.Body, f)
-            Catch
-                mMemo.Remove(p)
-                Throw
+                done = True
+            Finally
+                If p.Pure AndAlso Not done Then mMemo.Remove(p)
             End Try
             v = If(p.IsFunction, f.Vars(p.Name), Nothing)
             If p.Pure Then mMemo(p) = v
@@ -592,19 +599,21 @@ Namespace WinWrap.Basic
                         Case "Exit"
                             f.Done = True
                     End Select
-                Catch ex As Exception
-                    ' Under On Error Resume Next the statement is passed over; otherwise the error takes the line.
-                    If Not f.ResumeNext Then
-                        Dim be As BasicException = Wrap(ex)
-                        If be.Line = 0 Then
-                            be.Line = st.Line
-                            be.Col = st.Col
-                        End If
-                        Throw be
-                    End If
+                Catch ex As Exception When Caught(ex, st, f)
+                    ' On Error Resume Next: the statement is passed over.
                 End Try
             Next
         End Sub
+
+        ' A filter, so that an error passes up through deep calls without being caught and thrown again at each one:
+        ' the innermost statement gives the error its line; only On Error Resume Next catches it.
+        Private Shared Function Caught(ByVal ex As Exception, ByVal st As Node, ByVal f As Frame) As Boolean
+            If Not ex.Data.Contains("Line") Then
+                ex.Data("Line") = st.Line
+                ex.Data("Col") = st.Col
+            End If
+            Return f.ResumeNext
+        End Function
 
         Private Function EvalArgs(ByVal args As List(Of Node), ByVal f As Frame) As Object()
             If args Is Nothing Then Return New Object() {}
