@@ -647,6 +647,8 @@ Namespace WinWrap.Basic
         Private Shared Function Member(ByVal obj As Object, ByVal name As String, ByVal args As Object(), ByVal asStatement As Boolean) As Object
             If obj Is Nothing Then Throw New BasicException("Object variable not set")
             Dim rec As ISAFObject = TryCast(obj, ISAFObject)
+            ' a generic object over a data record (the statement report's DocData) reads that record
+            If rec IsNot Nothing AndAlso TypeOf rec.Attributes(ISAFObjectAttributeEnum.fmarrData) Is ISAFObject Then rec = rec.Attributes(ISAFObjectAttributeEnum.fmarrData)
             If rec IsNot Nothing Then
                 If name = "" OrElse String.Equals(name, "Field", StringComparison.OrdinalIgnoreCase) Then
                     If args.Length <> 1 Then Throw New BasicException("Wrong number of arguments: Field")
