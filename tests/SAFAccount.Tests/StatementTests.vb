@@ -65,6 +65,11 @@ Public Class StatementTests
             Assert.True(Guid.TryParse(CStr(st.Field("DXCode")), Nothing))
             Assert.Equal(1, CInt(st.Field("SYS_FLAGS")))
             Assert.Equal(Today, CDate(st.Field("TS")).Date)
+            ' saved again under the register-XML option, DXCode takes the code
+            h.Server.Connect.SetOption(0, "GDocument", "UpdateRegisterXML", 1)
+            st.Field("Name") = "P&L"
+            Assert.True(st.Update())
+            Assert.Equal("PL", CStr(h.Scalar("SELECT DXCode FROM BQStatement")))
             ' a taken code is refused and the caller reads why
             Dim dup As ISAFObject = h.Server.NewObject("BQStatement")
             dup.AddNew() : dup.Field("Code") = "pl"
