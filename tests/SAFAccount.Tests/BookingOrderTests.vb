@@ -3,27 +3,6 @@ Imports Mellaria.SAF.SAFAccount
 ''' <summary>Booking orders (BDBookingO), their rows (BDBookingORow) and booking documents (BDBookingRep).</summary>
 Public Class BookingOrderTests
 
-    ''' <summary>Records messages; answers MsgBox with Answer and InputBox with Values, else the defaults.</summary>
-    Friend Class TestCallback
-        Implements ISAFCallback
-        Public Messages As New List(Of String)
-        Public Answer As Integer = 6
-        Public Values As New Dictionary(Of String, Object)
-        Public Function Notify(id As Integer, kind As Integer, Optional text As String = "", Optional value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
-            Return True
-        End Function
-        Public Function MsgBox(id As Integer, text As String, Optional style As Integer = 0, Optional title As String = "", Optional helpFile As String = "", Optional helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
-            Messages.Add(text)
-            Return Answer
-        End Function
-        Public Function InputBox(id As Integer, params As ISAFParams, Optional style As Integer = 0, Optional title As String = "") As Boolean Implements ISAFCallback.InputBox
-            For Each e As ISAFParams In params
-                e.Value = If(Values.ContainsKey(e.Name), Values(e.Name), If(e.Exists("DefaultValue"), e.ParamsValue("DefaultValue"), e.Value))
-            Next
-            Return True
-        End Function
-    End Class
-
     ''' <summary>A row added to the open rows of its order, as a document form adds it.</summary>
     Friend Shared Function AddRow(h As TestHost, order As Integer, ParamArray fieldValues() As Object) As ISAFObject
         Dim rows As ISAFObject = h.Server.InitObject("BDBookingORow", "", "IDBDBookingO=" & order, "")

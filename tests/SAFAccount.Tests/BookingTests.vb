@@ -1,22 +1,6 @@
 ' Issue 6: the journal (BBooking, BBookingRow), its staging and posting (BTBooking, BTBookingRow), the booking rules (BRAccInf).
 Public Class BookingTests
 
-    ''' <summary>Records the kinds of the notifications a command sends.</summary>
-    Private Class RecordingCallback
-        Implements ISAFCallback
-        Public ReadOnly Kinds As New List(Of Integer)
-        Public Function Notify(ByVal id As Integer, ByVal kind As Integer, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
-            Kinds.Add(kind)
-            Return True
-        End Function
-        Public Function MsgBox(ByVal id As Integer, ByVal text As String, Optional ByVal style As Integer = 0, Optional ByVal title As String = "", Optional ByVal helpFile As String = "", Optional ByVal helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
-            Return 1
-        End Function
-        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
-            Return True
-        End Function
-    End Class
-
     Private Shared Function NewDoc(ByVal h As TestHost, ByVal certified As Integer) As Integer
         h.Server.Connect.Run("INSERT INTO GDocument (DocDate, DealDate, RefType, SourceDocNo, IsCertified) VALUES ('2024-05-15','2024-05-15','BDBookingO','A',@c)",
                              New Dictionary(Of String, Object) From {{"@c", certified}})
@@ -65,7 +49,7 @@ Public Class BookingTests
             Dim d3 As Integer = NewDoc(h, 0)
             Dim b3 = h.Add("BBooking", "DocNo", 3, "IDDoc", d3, "IsCertified", True) ' already certified: skipped
             Dim b4 = h.Add("BBooking", "DocNo", 4, "IDDoc", d3 + 100)                 ' no document: untouched
-            Dim cb As New RecordingCallback
+            Dim cb As New TestCallback
             Dim p = h.Exec("BBooking", "CertifyBooking", Id(b1), "ID/2", Id(b2), "ID/3", Id(b3), "ID/4", Id(b4), "CallBack", cb)
             Assert.Equal(True, p.ParamsValue("Result"))
             Assert.Equal(Id(b1), CInt(p.ParamsValue("ReturnID")))

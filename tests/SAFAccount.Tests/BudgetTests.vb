@@ -1,22 +1,6 @@
 ''' <summary>Budgets (issue 11): BQBudget with its rows BQBudgetRow, formulas, the budget query, the report BPBudget.</summary>
 Public Class BudgetTests
 
-    ''' <summary>Keeps the messages a command shows; answers every notice with go on.</summary>
-    Private Class Messages
-        Implements ISAFCallback
-        Public ReadOnly Texts As New List(Of String)
-        Public Function Notify(ByVal id As Integer, ByVal kind As Integer, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
-            Return True
-        End Function
-        Public Function MsgBox(ByVal id As Integer, ByVal text As String, Optional ByVal style As Integer = 0, Optional ByVal title As String = "", Optional ByVal helpFile As String = "", Optional ByVal helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
-            Texts.Add(text)
-            Return 1
-        End Function
-        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
-            Return True
-        End Function
-    End Class
-
     Private Shared Sub Sql(ByVal h As TestHost, ByVal text As String)
         h.Server.Connect.Run(text)
     End Sub
@@ -108,10 +92,10 @@ Public Class BudgetTests
             Assert.Equal("80|150|60.5|-4;66.7|71.4|100|100", Rows(h, "SELECT B1Amount, B2Amount, B1AmountRef, B12Amount FROM BQBudgetRow WHERE ID IN (3, 4) ORDER BY ID"))
             ' an unknown name is a parse error: its message, nothing written
             Sql(h, "UPDATE BQStatementRow SET Formula = 'Sales - Cost' WHERE ID = 3")
-            Dim cb As New Messages
+            Dim cb As New TestCallback
             p = h.Exec("BQBudget", "CalculateFormula", 1, "CallBack", cb)
             Assert.Null(p.ParamsValue("Result"))
-            Assert.Equal("Parse error", cb.Texts.Single())
+            Assert.Equal("Parse error", cb.Messages.Single())
             Assert.Equal("80|150", Rows(h, "SELECT B1Amount, B2Amount FROM BQBudgetRow WHERE ID = 3"))
         End Using
     End Sub
@@ -120,9 +104,9 @@ Public Class BudgetTests
     Public Sub BudgetQueryNeedsBudgetOrStatementLicence()
         Using h As TestHost = NewBudget()
             Sql(h, "INSERT INTO BPBudgetRow (IDBPBudget, IDSAFUser) VALUES (1, 1)")
-            Dim cb As New Messages
+            Dim cb As New TestCallback
             Assert.Null(h.Exec("BQBudget", "MakeQuery", 1, "IDBPBudget", 1, "CallBack", cb).ParamsValue("Result"))
-            Assert.Equal("Budgeting not allowed by license", cb.Texts.Single())
+            Assert.Equal("Budgeting not allowed by license", cb.Messages.Single())
             Assert.Null(h.Exec("BQBudget", "MakeQuery", 1, "IDBPBudget", 1).ParamsValue("Result"))
             Assert.Equal(1, h.Scalar("SELECT COUNT(*) FROM BPBudgetRow"))
             h.Server.SetLicence(SAFServerAttributeEnum.SAFServerAttributeStatm, True)

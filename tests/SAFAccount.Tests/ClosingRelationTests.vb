@@ -53,7 +53,7 @@ Public Class ClosingRelationTests
             Dim id As Integer = CInt(h.Add("BDBookingO", "DocNo", 1).Field("ID"))
             BookingOrderTests.AddRow(h, id, "Amount", 1)
             BookingOrderTests.AddRow(h, id, "Amount", 2)
-            Dim cb As New BookingOrderTests.TestCallback With {.Answer = 7}
+            Dim cb As New TestCallback With {.Answer = 7}
             Assert.Null(h.Exec("BDBookingO", "CreateBQClosingRelation", id, "CallBack", cb).ParamsValue("Result"))
             Assert.Single(cb.Messages)
             ' Yes: the relation's dialog is behind the licence check; the order is after-updated all the same
@@ -136,7 +136,7 @@ Public Class ClosingRelationTests
             BookingOrderTests.AddRow(h, order, "Amount", 1)
             Assert.Null(h.Exec("BQClosingRelation", "MakeQuery", 0, "IDBQClosingRelation", 1).ParamsValue("Result"))
             Assert.Equal(1, CInt(h.Scalar("SELECT COUNT(*) FROM BDBookingORow")))
-            Dim cb As New BookingOrderTests.TestCallback
+            Dim cb As New TestCallback
             h.Server.Connect.ExecuteSQL("UPDATE BQClosingRelation SET AmountFormula='S(NOQ, P1)'")
             Assert.Null(MakeQuery(h, order, "CallBack", cb, "StartAmountBDate", #1/1/2024#).ParamsValue("Result"))
             h.Server.Connect.ExecuteSQL("UPDATE BQClosingRelation SET AmountFormula='S(L1, NOP)'")
@@ -156,7 +156,7 @@ Public Class ClosingRelationTests
     <Fact>
     Public Sub MakeQueryDialogChoosesRelationAndChecksDates()
         Using h As New TestHost
-            Dim cb As New BookingOrderTests.TestCallback
+            Dim cb As New TestCallback
             h.Server.SetLicence(SAFServerAttributeEnum.SAFServerAttrUseBQC, True)
             h.Exec("BQClosingRelation", "MakeQuery", 1, "CallBack", cb)
             Dim order As Integer = Setup(h, "V 100")

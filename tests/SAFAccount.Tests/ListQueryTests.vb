@@ -3,22 +3,6 @@ Imports Mellaria.SAF.SAFAccount
 ''' <summary>List queries (BQList, BQListRow, BQListView with SAFQuery) and the booking-list report (BPBooking).</summary>
 Public Class ListQueryTests
 
-    ''' <summary>Keeps the messages a command shows; answers every notice with go on.</summary>
-    Private Class Messages
-        Implements ISAFCallback
-        Public ReadOnly Texts As New List(Of String)
-        Public Function Notify(ByVal id As Integer, ByVal kind As Integer, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
-            Return True
-        End Function
-        Public Function MsgBox(ByVal id As Integer, ByVal text As String, Optional ByVal style As Integer = 0, Optional ByVal title As String = "", Optional ByVal helpFile As String = "", Optional ByVal helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
-            Texts.Add(text)
-            Return 1
-        End Function
-        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
-            Return True
-        End Function
-    End Class
-
     ' Accounts 1 (1000), 2 (2000), 3 (4000); bookings 1 (2024-03-01) and 2 (2024-04-10); rows
     ' 100: D1/C3 qty 2 with article, 40: D2/C3 qty 1, 7.5: D1/C2 qty 0 (booking 2).
     Private Shared Function NewBooks() As TestHost
@@ -192,11 +176,11 @@ Public Class ListQueryTests
             p = h.Exec("BQList", "MakeQuery", q, "SQLOnly", True)
             Assert.StartsWith("SELECT R.IDBBooking", CStr(p.ParamsValue("SQL")))
             Assert.Equal(p.ParamsValue("SQL"), p.ParamsValue("PseudoSQL"))
-            Dim cb As New Messages
+            Dim cb As New TestCallback
             h.Exec("BQList", "MakeQuery", q, "BeginDate", #1/1/2024#, "BeginDate/Type", 8, "CallBack", cb)
-            Assert.Equal("SQL päringu parameetrit 'Min' ei eksisteeri", cb.Texts.Single())
+            Assert.Equal("SQL päringu parameetrit 'Min' ei eksisteeri", cb.Messages.Single())
             h.Exec("BQList", "MakeQuery", List(h, "EMPTY"), "CallBack", cb)
-            Assert.Equal("Puudub SQL päring", cb.Texts.Last())
+            Assert.Equal("Puudub SQL päring", cb.Messages.Last())
         End Using
     End Sub
 
@@ -208,7 +192,7 @@ Public Class ListQueryTests
             h.Add("BBookingRow", "IDBBooking", 2, "IDD_ACCOUNT", 2, "IDC_ACCOUNT", 1, "Amount", 0D, "AmountBase", 0D, "AmountRef", 5D, "Quantity", 0.0)
             Dim rep As Integer = CInt(h.Add("BPBooking", "Name", "R", "IDBQList", q, "BeginDate", #1/1/2024#, "EndDate", #12/31/2024#).Field("ID"))
             Dim ref As Integer = CInt(h.Add("BPBooking", "Name", "R2", "IDBQList", q, "IDAddQuery", addq, "BeginDate", #1/1/2024#, "EndDate", #12/31/2024#, "CurrencyMode", "REF").Field("ID"))
-            Dim p As ISAFParams = h.Exec("BPBooking", "MakeReport", rep, "CallBack", New Messages)
+            Dim p As ISAFParams = h.Exec("BPBooking", "MakeReport", rep, "CallBack", New TestCallback)
             Assert.Equal(rep, p.ParamsValue("ReturnID"))
             Assert.Equal(4, h.Scalar("SELECT COUNT(*) FROM BPBookingRow WHERE IDBQList = " & q & " AND IDBPBooking = " & rep))
             h.Exec("BPBooking", "MakeReport", ref)

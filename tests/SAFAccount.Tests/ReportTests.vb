@@ -88,22 +88,6 @@ Public Class ReportTests
         Return CStr(o.Attributes(ISAFObjectAttributeEnum.SAFLastErrorDescription))
     End Function
 
-    ''' <summary>Records the messages a report shows.</summary>
-    Private Class Callback
-        Implements ISAFCallback
-        Public ReadOnly Messages As New List(Of String)
-        Public Function Notify(ByVal id As Integer, ByVal kind As Integer, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
-            Return True
-        End Function
-        Public Function MsgBox(ByVal id As Integer, ByVal text As String, Optional ByVal style As Integer = 0, Optional ByVal title As String = "", Optional ByVal helpFile As String = "", Optional ByVal helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
-            Messages.Add(text.Trim())
-            Return 1
-        End Function
-        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
-            Return True
-        End Function
-    End Class
-
     ' ---- job 1: saving a definition, AfterUpdate ----------------------------------------------------------
 
     <Fact>
@@ -246,9 +230,9 @@ Public Class ReportTests
     Public Sub LedgerOutsideTheLicenceFailsWithAMessageAndLeavesNothing()
         Using h As TestHost = Journal(False)
             h.Server.Connect.Run("INSERT INTO BPGLedger (BeginDate, EndDate) VALUES ('2024-02-01 00:00:00', '2024-02-29 00:00:00'); INSERT INTO BPBalance (EndDate) VALUES ('2024-02-29 00:00:00')")
-            Dim cb As New Callback
+            Dim cb As New TestCallback
             Assert.Null(h.Exec("BPGLedger", "MakeReport", 1, "CallBack", cb).ParamsValue("Result"))
-            Assert.Equal({"Mes_ReportError"}, cb.Messages)
+            Assert.Equal({"Mes_ReportError"}, cb.Messages.Select(Function(m) m.Trim()))
             ' the refused helper balance is discarded; the balance definition that was there stays
             Assert.Equal("1 0", Rows(h, "SELECT (SELECT COUNT(*) FROM BPBalance), (SELECT COUNT(*) FROM BPGLedgerRow)"))
         End Using

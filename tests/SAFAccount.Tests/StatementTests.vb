@@ -2,22 +2,6 @@
 ''' into BPStatmAmount and the statement report (BPStatement).</summary>
 Public Class StatementTests
 
-    ''' <summary>Keeps the messages a command shows; answers every notice with go on.</summary>
-    Private Class Messages
-        Implements ISAFCallback
-        Public ReadOnly Texts As New List(Of String)
-        Public Function Notify(ByVal id As Integer, ByVal kind As Integer, Optional ByVal text As String = "", Optional ByVal value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
-            Return True
-        End Function
-        Public Function MsgBox(ByVal id As Integer, ByVal text As String, Optional ByVal style As Integer = 0, Optional ByVal title As String = "", Optional ByVal helpFile As String = "", Optional ByVal helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
-            Texts.Add(text)
-            Return 1
-        End Function
-        Public Function InputBox(ByVal id As Integer, ByVal params As ISAFParams, Optional ByVal style As Integer = 0, Optional ByVal title As String = "") As Boolean Implements ISAFCallback.InputBox
-            Return True
-        End Function
-    End Class
-
     ' Accounts 1 Cash 1000, 2 Bank 2000, 3 Sales 4000, 4 Costs 5000; bookings 1 (2024-03-01, doc 101): 100 D1/C3, 40 D2/C3;
     ' 2 (2024-04-10, doc 102): 30 D4/C1; 3 (2023-12-20, doc 103): 10 D1/C3. Ref amounts are half. Statement 1 "PL", rows
     ' 1 text "Income" (level 1), 2 Sales (credit 4000), 3 Costs (debit 5000), 4 Cash (debit 1000, BookingType B), 5 Profit
@@ -137,9 +121,9 @@ Public Class StatementTests
     Public Sub AfterUpdateChecksFormulasAndFillsBudgets()
         Using h As TestHost = NewStatement()
             h.Add("BQBudget", "Code", "B1", "Name", "Budget", "IDBQStatement", 1)
-            Dim cb As New Messages
+            Dim cb As New TestCallback
             h.Exec("BQStatement", "AfterUpdate", 1, "CallBack", cb)
-            Assert.Empty(cb.Texts)
+            Assert.Empty(cb.Messages)
             Assert.Equal("1,2,3,4,5", String.Join(",", CType(h.Server.InitObject("SELECT SortNo FROM BQBudgetRow WHERE IDBQBudget = 1 ORDER BY IDBQStatementRow").GetRows(-1, Nothing, "SortNo"), Object(,)).Cast(Of Object)))
             ' a row moved later: no second budget row, its SortNo follows
             h.Server.Connect.ExecuteSQL("UPDATE BQStatementRow SET SortNo = 9 WHERE ID = 1")
@@ -153,9 +137,9 @@ Public Class StatementTests
                 Dim f() As String = line.Split("|"c)
                 h.Server.Connect.ExecuteSQL("UPDATE BQStatementRow SET ReportVar = '" & f(0) & "', Formula = '" & f(1) & "' WHERE ID = 5")
                 h.Exec("BQStatement", "AfterUpdate", 1, "CallBack", cb)
-                Assert.Equal(f(2), cb.Texts.Last())
+                Assert.Equal(f(2), cb.Messages.Last())
             Next
-            Assert.Equal(3, cb.Texts.Count)
+            Assert.Equal(3, cb.Messages.Count)
         End Using
     End Sub
 
@@ -178,9 +162,9 @@ Public Class StatementTests
             Assert.Equal("70;15;35;55", Column(h, "AmountBase"))
             ' a broken formula stops it with a message
             h.Server.Connect.ExecuteSQL("UPDATE BQStatementRow SET Formula = 'Sales -' WHERE ID = 5")
-            Dim cb As New Messages
+            Dim cb As New TestCallback
             Assert.Null(h.Exec("BQStatement", "MakeQuery", 1, "BeginDate", #1/1/2024#, "EndDate", #12/31/2024#, "CallBack", cb).ParamsValue("Result"))
-            Assert.Equal("Error in formula definiton: Profit = Round(Sales -, 2)", cb.Texts.Single()) ' one ": " only
+            Assert.Equal("Error in formula definiton: Profit = Round(Sales -, 2)", cb.Messages.Single()) ' one ": " only
         End Using
     End Sub
 
@@ -203,12 +187,12 @@ Public Class StatementTests
             Assert.Equal("140;0;100;140", Column(h, "Amount"))
             Assert.Equal("0;30;-30;-30", Column(h, "Amount2"))
             ' a broken period formula, then a period that cannot be computed: each stops it with a message
-            Dim cb As New Messages
+            Dim cb As New TestCallback
             For Each change As String In {"PFormula3 = '@1 -'", "IDBRPeriod = 99"}
                 h.Server.Connect.ExecuteSQL("UPDATE BQStatement SET " & change)
                 Assert.Null(h.Exec("BQStatement", "MakeQuery", 1, "EndDate", #6/30/2024#, "CallBack", cb).ParamsValue("Result"))
             Next
-            Assert.Equal({"Error in formula definiton: row_1__col_3 = Round(row_1__col_1 -, 2)", "Incorrect period ''"}, cb.Texts)
+            Assert.Equal({"Error in formula definiton: row_1__col_3 = Round(row_1__col_1 -, 2)", "Incorrect period ''"}, cb.Messages)
         End Using
     End Sub
 
@@ -227,7 +211,7 @@ Public Class StatementTests
             Assert.Equal("Err_IncorrectPeriod", save(#1/1/2025#, #12/31/2024#))
             Assert.Equal("", save(#1/1/2024#, #12/31/2024#))
             h.Server.Connect.ExecuteSQL("UPDATE BQStatement SET PeriodName = '""Year "" & Year(DocData.EndDate)', PeriodName2 = 'Previous year', PeriodName3 = 'Year(' ")
-            Dim p As ISAFParams = h.Exec("BPStatement", "MakeReport", 1, "CallBack", New Messages)
+            Dim p As ISAFParams = h.Exec("BPStatement", "MakeReport", 1, "CallBack", New TestCallback)
             Assert.Equal(1, p.ParamsValue("ReturnID"))
             Assert.Equal("140;30;70;110", Column(h, "Amount"))
             Assert.Equal("10;0;10;10", Column(h, "Amount2"))
@@ -250,9 +234,9 @@ Public Class StatementTests
             Assert.Equal("140;0;100;140", Column(h, "AmountBase"))
             ' without an end date the report says so and computes nothing
             h.Server.Connect.ExecuteSQL("UPDATE BPStatement SET EndDate = NULL")
-            Dim cb As New Messages
+            Dim cb As New TestCallback
             Assert.Null(h.Exec("BPStatement", "MakeReport", 1, "CallBack", cb).ParamsValue("Result"))
-            Assert.Equal("EndDateErr_MustHaveAValue", cb.Texts.Single())
+            Assert.Equal("EndDateErr_MustHaveAValue", cb.Messages.Single())
         End Using
     End Sub
 

@@ -49,3 +49,27 @@ Public Class TestHost
         Try : IO.File.Delete(mPath) : Catch : End Try
     End Sub
 End Class
+
+''' <summary>Records the notification kinds and messages a command shows; answers MsgBox with Answer and InputBox
+''' with Values, else the defaults.</summary>
+Public Class TestCallback
+    Implements ISAFCallback
+    Public ReadOnly Messages As New List(Of String)
+    Public ReadOnly Kinds As New List(Of Integer)
+    Public Answer As Integer = 6
+    Public Values As New Dictionary(Of String, Object)
+    Public Function Notify(id As Integer, kind As Integer, Optional text As String = "", Optional value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
+        Kinds.Add(kind)
+        Return True
+    End Function
+    Public Function MsgBox(id As Integer, text As String, Optional style As Integer = 0, Optional title As String = "", Optional helpFile As String = "", Optional helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
+        Messages.Add(text)
+        Return Answer
+    End Function
+    Public Function InputBox(id As Integer, params As ISAFParams, Optional style As Integer = 0, Optional title As String = "") As Boolean Implements ISAFCallback.InputBox
+        For Each e As ISAFParams In params
+            e.Value = If(Values.ContainsKey(e.Name), Values(e.Name), If(e.Exists("DefaultValue"), e.ParamsValue("DefaultValue"), e.Value))
+        Next
+        Return True
+    End Function
+End Class
