@@ -169,6 +169,19 @@ Namespace SAFServer
             Next
         End Sub
 
+        ''' <summary>Creates each index of the params whose "Unique" is set, on its Field_1, Field_2 ... columns.</summary>
+        Public Sub CreateUniqueIndexes(ByVal table As String, ByVal indexes As ISAFParams)
+            If indexes Is Nothing OrElse table = "" Then Return
+            For Each ix As ISAFParams In indexes
+                If Not CBool(If(ix.ParamsValue("Unique"), False)) Then Continue For
+                Dim cols As New List(Of String)
+                While ix.Exists("Field_" & (cols.Count + 1))
+                    cols.Add("[" & CStr(ix.ParamsValue("Field_" & (cols.Count + 1))) & "]")
+                End While
+                If cols.Count > 0 Then Run("CREATE UNIQUE INDEX IF NOT EXISTS [" & ix.Name & "] ON [" & table & "] (" & String.Join(",", cols) & ")")
+            Next
+        End Sub
+
         ''' <summary>Inserts or updates one row with parameters; returns its ID.</summary>
         Public Function SaveRow(ByVal table As String, ByVal row As Dictionary(Of String, Object), ByVal adding As Boolean, ByVal fields As SAFFields) As Object
             Dim cols As HashSet(Of String) = ColumnsOf(table)

@@ -430,7 +430,11 @@ Namespace SAFServer
         Public Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
             Select Case name
                 Case "UpdateTableStruc"
-                    If params Is Nothing OrElse CStr(params.ParamsValue("Action")) <> "Update_View" Then mConnect.CreateTable(TableName, mFields)
+                    If params Is Nothing OrElse CStr(params.ParamsValue("Action")) <> "Update_View" Then
+                        mConnect.CreateTable(TableName, mFields)
+                        ' the unique indexes the class declares in its index params (e.g. U_BRPeriod_CODE)
+                        If mParent IsNot Nothing Then mConnect.CreateUniqueIndexes(TableName, TryCast(mParent.Attributes(CType(2, ISAFObjectAttributeEnum)), ISAFParams))
+                    End If
                     Return True
                 Case "AfterUpdate", "Lock", "UnLock"
                     Return True

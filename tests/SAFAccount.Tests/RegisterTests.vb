@@ -160,6 +160,9 @@ Public Class RegisterTests
             Assert.NotNull(p)
             Assert.NotEqual("", CStr(p.Field("DXCode")))
             Assert.Equal("CodeErr_MustHaveAValue", Save(h.Server.NewObject("BRPeriod"), "Name", "No code"))
+            ' a taken Code is refused by the unique index the class declares
+            Assert.Null(h.Add("BRPeriod", "Code", "m", "Name", "Again"))
+            Assert.Null(h.Add("BRPeriodBeginning", "Code", "MB", "BeginTime", "ME"))
             Assert.Equal(1, CInt(h.Scalar("SELECT COUNT(*) FROM BRPeriod")))
         End Using
     End Sub
