@@ -109,7 +109,12 @@ Namespace SAFServer
                     obj.AddNew()
                     For Each a As String In args.Skip(3).Where(Function(x) Not x.StartsWith("?"))
                         Dim eq As Integer = a.IndexOf("="c)
-                        obj.Field(a.Substring(0, eq)) = ParseValue(a.Substring(eq + 1))
+                        Dim name As String = a.Substring(0, eq)
+                        If obj.Fields.Count > 0 AndAlso Not name.Contains("."c) AndAlso obj.Fields(name) Is Nothing Then
+                            Console.WriteLine("Error: " & args(2) & " has no field " & name)
+                            Return 1
+                        End If
+                        obj.Field(name) = ParseValue(a.Substring(eq + 1))
                     Next
                     If obj.Update() Then
                         Console.WriteLine("ID " & Show(obj.Field("ID")))
