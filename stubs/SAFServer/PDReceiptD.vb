@@ -7,7 +7,7 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Namespace SAFServer
 
     Public Class PDReceiptD
-        Inherits ForeignObject
+        Inherits SAFRecord
 
         Public Sub New()
             MyBase.New("PDReceiptD")
@@ -15,9 +15,9 @@ Namespace SAFServer
 
         Public Overrides Function Update() As Boolean
             Dim p As ISAFParams = Connect.Server.newISAFParams()
-            p.ParamsValue("DocObj") = mData
+            p.ParamsValue("DocObj") = Me
             If Not CBool(Connect.Server.NewObject("GDocument").Execute("DocUpdate", p)) Then Return False
-            Return mData.Update()
+            Return MyBase.Update()
         End Function
 
         Public Overrides Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object

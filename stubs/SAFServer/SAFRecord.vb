@@ -9,7 +9,7 @@ Namespace SAFServer
     Public Class SAFRecord
         Implements ISAFObject
 
-        Private ReadOnly mConnect As SAFConnect
+        Private mConnect As SAFConnect
         Private ReadOnly mFields As New SAFFields
         Private ReadOnly mAttributes As New Dictionary(Of Integer, Object)
         Private mParent As ISAFObject
@@ -30,6 +30,19 @@ Namespace SAFServer
             mConnect = connect
             mType = typeName
         End Sub
+
+        ''' <summary>For the objects of other modules: a record over the table of their type name, connected by the
+        ''' server as it connects a class.</summary>
+        Protected Sub New(ByVal typeName As String)
+            mType = typeName
+            mQuery = "SELECT * FROM " & typeName
+        End Sub
+
+        Protected ReadOnly Property Connect As SAFConnect
+            Get
+                Return mConnect
+            End Get
+        End Property
 
         Public Property Tag As Object Implements ISAFObject.Tag
 
@@ -63,6 +76,7 @@ Namespace SAFServer
                 Return mConnect
             End Get
             Set(ByVal value As ISAFConnect)
+                If mConnect Is Nothing Then mConnect = CType(value, SAFConnect)
             End Set
         End Property
 
@@ -354,7 +368,7 @@ Namespace SAFServer
         Friend Shared Function SqlLiteral(ByVal v As Object) As String
             If v Is Nothing Then Return "NULL"
             If TypeOf v Is String Then Return "'" & CStr(v).Replace("'", "''") & "'"
-            If TypeOf v Is Date Then Return "'" & CDate(v).ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            If TypeOf v Is Date Then Return Mellaria.SAF.ServFunctions.SAFServFunctions.SQLDate(v, True)
             If TypeOf v Is Boolean Then Return If(CBool(v), "1", "0")
             Return Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)
         End Function
@@ -382,7 +396,7 @@ Namespace SAFServer
         End Property
 
         ''' <summary>Asks the class whether the row is valid, then inserts or updates it with parameters.</summary>
-        Public Function Update() As Boolean Implements ISAFObject.Update
+        Public Overridable Function Update() As Boolean Implements ISAFObject.Update
             If mEdit Is Nothing Then Return True
             If mParent IsNot Nothing AndAlso Not mParent.IsValid Then
                 Dim msg As Object = mParent.Attributes(CType(ErrorAttribute, ISAFObjectAttributeEnum))
@@ -427,7 +441,7 @@ Namespace SAFServer
 
         ' ---- the engine's own commands -------------------------------------------------------------------------
 
-        Public Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
+        Public Overridable Function Execute(ByVal name As String, Optional ByRef params As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements ISAFObject.Execute
             Select Case name
                 Case "UpdateTableStruc"
                     If params Is Nothing OrElse CStr(params.ParamsValue("Action")) <> "Update_View" Then
