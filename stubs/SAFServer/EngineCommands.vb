@@ -1,5 +1,5 @@
 ' Stands in for the record engine's own commands that classes pass on to it (ParseFields, LastLinkID,
-' LinkedFieldType) and the connection's ParseSQL.
+' LinkedFieldType), the link paths in a filter, and the connection's ParseSQL.
 ' ParseFields turns an expression written in a class's field names and link paths ("D_ACCOUNT.Code Like 'A%'")
 ' into SQL over aliases: the class's table is A<n> (n from a leading "<<<n>>>", else plain A), each link hop
 ' gets its own alias (B<n>, C<n>, ...; one per path). Out: "From" ("Table A<n>,Table B<n>" or, with LeftJoin,
@@ -43,6 +43,15 @@ Namespace SAFServer
                     Return If(f.IsLink, 4, f.FType)
             End Select
             Return Nothing
+        End Function
+
+        ''' <summary>The rows of a source query narrowed by a filter that may name link paths ("D_ACCOUNT.Code='1000'"):
+        ''' each path becomes the linked table's column, joined as ParseFields joins it with LeftJoin.</summary>
+        Public Function FilterSelect(ByVal rec As SAFRecord, ByVal source As String, ByVal filter As String) As String
+            If Not Regex.IsMatch(filter, "[A-Za-z_]\w*\.[A-Za-z_]") Then Return "SELECT * FROM (" & source & ") WHERE " & filter
+            Dim ctx As New PathParser(rec, "")
+            Dim where As String = ctx.Translate(filter)
+            Return "SELECT * FROM (SELECT A.* FROM (" & source & ") A" & String.Concat(ctx.Joins.Select(Function(j) " LEFT JOIN " & j.Shape.Table & " " & j.AliasName & " ON " & j.OnText)) & " WHERE " & where & ")"
         End Function
 
         ''' <summary>ParseSQL: the module's pseudo-SQL as runnable (T-SQL) text: placeholders left in it resolved

@@ -1,7 +1,7 @@
 ' The host's console start (stand-in):
 '   dotnet run --project stubs/SAFServer -- <db> add <Type> Field=Value ...
 '   ... <db> exec <Type> <Command> <ID> [Key=Value ...]   (a key path is written with "/", e.g. SumFields/1/Name=Amount)
-'   ... <db> list <Type|SELECT> [filter]  |  <db> delete <Type> <ID>  |  <db> sql "<statement>"
+'   ... <db> edit <Type> <ID> Field=Value ...  |  <db> list <Type|SELECT> [filter]  |  <db> delete <Type> <ID>  |  <db> sql "<statement>"
 Imports System.Text.RegularExpressions
 Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFTypeLibNET
@@ -94,9 +94,23 @@ Namespace SAFServer
             Return If(t, "")
         End Function
 
+        ''' <summary>Sets the Field=Value arguments; False (and says so) for a field name the type doesn't declare.</summary>
+        Function SetFields(ByVal obj As ISAFObject, ByVal typeName As String, ByVal fieldArgs As IEnumerable(Of String)) As Boolean
+            For Each a As String In fieldArgs
+                Dim eq As Integer = a.IndexOf("="c)
+                Dim name As String = a.Substring(0, eq)
+                If obj.Fields.Count > 0 AndAlso Not name.Contains("."c) AndAlso obj.Fields(name) Is Nothing Then
+                    Console.WriteLine("Error: " & typeName & " has no field " & name)
+                    Return False
+                End If
+                obj.Field(name) = ParseValue(a.Substring(eq + 1))
+            Next
+            Return True
+        End Function
+
         Function Main(ByVal args As String()) As Integer
             If args.Length < 2 Then
-                Console.Error.WriteLine("usage: <db> add|exec|list|delete|sql ...")
+                Console.Error.WriteLine("usage: <db> add|edit|exec|list|delete|sql ...")
                 Return 2
             End If
             Dim server As New SAFServerHost(args(0))
@@ -107,17 +121,21 @@ Namespace SAFServer
                     Dim open As String = args.Skip(3).FirstOrDefault(Function(a) a.StartsWith("?"))
                     If open IsNot Nothing Then obj = server.InitObject(args(2), "", open.Substring(1), "")
                     obj.AddNew()
-                    For Each a As String In args.Skip(3).Where(Function(x) Not x.StartsWith("?"))
-                        Dim eq As Integer = a.IndexOf("="c)
-                        Dim name As String = a.Substring(0, eq)
-                        If obj.Fields.Count > 0 AndAlso Not name.Contains("."c) AndAlso obj.Fields(name) Is Nothing Then
-                            Console.WriteLine("Error: " & args(2) & " has no field " & name)
-                            Return 1
-                        End If
-                        obj.Field(name) = ParseValue(a.Substring(eq + 1))
-                    Next
+                    If Not SetFields(obj, args(2), args.Skip(3).Where(Function(x) Not x.StartsWith("?"))) Then Return 1
                     If obj.Update() Then
                         Console.WriteLine("ID " & Show(obj.Field("ID")))
+                        Return 0
+                    End If
+                    Console.WriteLine("Error: " & ErrorText(obj))
+                    Return 1
+                Case "edit"
+                    ' A saved record opened through its class (as exec opens it), changed and saved, as a form does.
+                    Dim obj As ISAFObject = server.NewObject(args(2))
+                    obj.Filter = "ID=" & CInt(args(3)) : obj.Init() : obj.Filter = ""
+                    If obj.EOF Then Console.WriteLine("Error: no " & args(2) & " " & args(3)) : Return 1
+                    If Not SetFields(obj, args(2), args.Skip(4)) Then Return 1
+                    If obj.Update() Then
+                        Console.WriteLine("Saved " & args(3))
                         Return 0
                     End If
                     Console.WriteLine("Error: " & ErrorText(obj))

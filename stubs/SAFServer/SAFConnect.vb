@@ -277,6 +277,19 @@ Namespace SAFServer
             mTx = Nothing : mTxDepth = 0
         End Sub
 
+        ''' <summary>Begins one record's save: a savepoint in the open transaction (one is begun when none is).</summary>
+        Public Sub BeginSave()
+            BeginTrans()
+            mTx.Save("rec" & mTxDepth)
+        End Sub
+
+        ''' <summary>Ends one record's save: keeps what it wrote, or undoes just that.</summary>
+        Public Sub EndSave(ByVal keep As Boolean)
+            If Not keep Then mTx.Rollback("rec" & mTxDepth)
+            mTx.Release("rec" & mTxDepth)
+            CommitTrans()
+        End Sub
+
     End Class
 
 End Namespace

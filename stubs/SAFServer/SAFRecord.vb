@@ -169,7 +169,7 @@ Namespace SAFServer
         ''' <summary>The SELECT that Init runs: the source query, narrowed by Filter and sorted by Order.</summary>
         Public Function SelectText() As String
             Dim sql As String = SourceQuery
-            If mFilter.Trim() <> "" Then sql = "SELECT * FROM (" & sql & ") WHERE " & mFilter
+            If mFilter.Trim() <> "" Then sql = EngineCommands.FilterSelect(Me, sql, mFilter)
             If mOrder.Trim() <> "" Then
                 If mFilter.Trim() = "" Then sql = "SELECT * FROM (" & sql & ")"
                 sql &= " ORDER BY " & mOrder
@@ -395,20 +395,32 @@ Namespace SAFServer
             End Get
         End Property
 
-        ''' <summary>Asks the class whether the row is valid, then inserts or updates it with parameters.</summary>
+        ''' <summary>Inserts or updates the row with parameters, then asks the class whether it is valid (its checks
+        ''' read the stored row), in one transaction: a refused row is rolled back, a new one gets no ID and the edit
+        ''' stays pending.</summary>
         Public Overridable Function Update() As Boolean Implements ISAFObject.Update
             If mEdit Is Nothing Then Return True
-            If mParent IsNot Nothing AndAlso Not mParent.IsValid Then
-                Dim msg As Object = mParent.Attributes(CType(ErrorAttribute, ISAFObjectAttributeEnum))
-                If msg IsNot Nothing AndAlso CStr(msg) <> "" Then Attributes(CType(ErrorAttribute, ISAFObjectAttributeEnum)) = msg
-                Return False
-            End If
+            Dim oldID As Object = Nothing
+            mEdit.TryGetValue("ID", oldID)
+            Dim kept As Boolean = False
+            mConnect.BeginSave()
             Try
-                Dim id As Object = mConnect.SaveRow(TableName, mEdit, mAdding, mFields)
-                mEdit("ID") = id
-            Catch ex As Exception
-                Attributes(CType(ErrorAttribute, ISAFObjectAttributeEnum)) = ex.Message
-                Return False
+                Try
+                    mEdit("ID") = mConnect.SaveRow(TableName, mEdit, mAdding, mFields)
+                    mLinksRow = Nothing
+                Catch ex As Exception
+                    Attributes(CType(ErrorAttribute, ISAFObjectAttributeEnum)) = ex.Message
+                    Return False
+                End Try
+                If mParent IsNot Nothing AndAlso Not mParent.IsValid Then
+                    Dim msg As Object = mParent.Attributes(CType(ErrorAttribute, ISAFObjectAttributeEnum))
+                    If msg IsNot Nothing AndAlso CStr(msg) <> "" Then Attributes(CType(ErrorAttribute, ISAFObjectAttributeEnum)) = msg
+                    Return False
+                End If
+                kept = True
+            Finally
+                mConnect.EndSave(kept)
+                If Not kept AndAlso mEdit IsNot Nothing Then mEdit("ID") = oldID : mLinksRow = Nothing
             End Try
             If mAdding Then
                 mRows.Add(mEdit) : mPos = mRows.Count - 1

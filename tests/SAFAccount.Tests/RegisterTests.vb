@@ -83,6 +83,10 @@ Public Class RegisterTests
             Assert.Equal("Err_CatName Err_CatRel", Save(h.Server.InitObject("BRAccountCat", "", "ID=2", ""), "Name", "Debts"))
             h.Server.Connect.Run("UPDATE BRAccountCat SET Category='Other' WHERE ID=2")
             Assert.Equal("", Save(h.Server.InitObject("BRAccountCat", "", "ID=2", ""), "Name", "Debts"))
+            ' moving category 2 back into account 5's group is refused, into a group of its own saved
+            Assert.Equal("Err_CatName Err_CatRel", Save(h.Server.InitObject("BRAccountCat", "", "ID=2", ""), "Category", "Balance"))
+            Assert.Equal("", Save(h.Server.InitObject("BRAccountCat", "", "ID=2", ""), "Category", "Shape"))
+            Assert.Equal("Shape", CStr(h.Scalar("SELECT Category FROM BRAccountCat WHERE ID=2")))
             ' merge category 2 into 1, logged in the forced audit mode; a missing target merges nothing
             h.Server.Connect.SetOption(0, "Audit", "REGISTER.BRAccountCat", 4)
             Assert.Null(h.Exec("BRAccountCat", "AggregateRecords", 2, "TargetID", 9).ParamsValue("Result"))
