@@ -201,7 +201,7 @@ Public Class BPStatement
         p = rstUpd.Field("IDBQStatement")
 
         'Switch amounts with base currencuy in BPStatement
-        SwitchCurFields(mSAFConnect, "BPStatmAmount", pParams, "IDSAFUser = " & mSAFConnect.UserID & " AND IDBQStatement = " & p)
+        SwitchCurFields(mSAFConnect, "BPStatmAmount", pParams, "IDSAFUser = " & mSAFConnect.UserID & " AND IDBQStatement = " & p & " AND IDBPStatement = " & pSaveID)
         For k = 2 To 12
             sDeclare = sDeclare & ", amount" & k & "=a.amount" & k & "base"
         Next

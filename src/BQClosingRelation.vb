@@ -109,8 +109,20 @@ Public Class BQClosingRelation
             gSAFLanguage = mSAFConnect.Parent.Attributes(SAFTypeLibNET.SAFServerAttributeEnum.SAFServerAttrLanguage)
             LoadSAFStrings()
 
+            ' The order's currency, rates and dates are read for both branches below.
+            RS = mSAFConnect.Parent.InitObject("SELECT IDGRCurrency, ExchangeRate, ExchangeRateRef, DocDate, DealDate FROM GDocument WHERE ID = " & IDBDBookingO,
+                                                    "", "", "", SAFTypeLibNET.SAFRecordSetType.SAFStaticRecordset)
+            If Not RS.EOF Then
+                IDCurrency = RS.Field("IDGRCurrency")
+                ExchangeRate = RS.Field("ExchangeRate")
+                ExchangeRateRef = RS.Field("ExchangeRateRef")
+                BQDate = RS.Field("DocDate")
+                DealDate = RS.Field("DealDate")
+            End If
+            RS = Nothing
+
             ' IDBQClosingRelation 0 asks the user for the relation and dates. Any other value
-            ' takes everything from pParams. This branch calls CB without checks, so a CallBack is
+            ' takes them from pParams. This branch calls CB without checks, so a CallBack is
             ' required here.
             If CInt(.ParamsValue("IDBQClosingRelation")) = 0 Then
                 ' Perform partial closes of BQClosingRelation
@@ -134,17 +146,6 @@ Public Class BQClosingRelation
                     I = I + 1
                     RS.NextRec()
                 Loop
-                RS = Nothing
-
-                RS = mSAFConnect.Parent.InitObject("SELECT IDGRCurrency, ExchangeRate, ExchangeRateRef, DocDate, DealDate FROM GDocument WHERE ID = " & IDBDBookingO,
-                                                        "", "", "", SAFTypeLibNET.SAFRecordSetType.SAFStaticRecordset)
-                If Not RS.EOF Then
-                    IDCurrency = RS.Field("IDGRCurrency")
-                    ExchangeRate = RS.Field("ExchangeRate")
-                    ExchangeRateRef = RS.Field("ExchangeRateRef")
-                    BQDate = RS.Field("DocDate")
-                    DealDate = RS.Field("DealDate")
-                End If
                 RS = Nothing
 
                 p.ParamsValue(SStr(safStrings.str_BQClosingRelation)) = Arr

@@ -1436,6 +1436,7 @@ Clean_ParseBookingQueries:
         Return mData.CancelUpdate
     End Function
     Private Function Delete() As Boolean Implements ISAFObject.Delete
+        OnDelete()
         Return mData.Delete
     End Function
     Private Function Move(ByVal off As Integer, Optional ByVal start As Object = Nothing) As Boolean Implements ISAFObject.Move

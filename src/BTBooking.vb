@@ -81,8 +81,8 @@ Public Class BTBooking
 
    ' Only headers marked OK by CheckBTBooking are posted. BTBookingID keeps the source ID so the
    ' row insert can join back to it, and SessionID marks the headers created by this run.
-   mSAFConnect.ExecuteSQL("INSERT INTO BBooking (DealDate, DocDate, Description, DocNo, SourceDocNo, IDGRDocType, IDDoc, IDGRCurrency, IDEREmployee, BTBookingID, SessionID) " & _
-                           "SELECT A.DealDate, A.DocDate, A.Description, A.DocNo, A.SourceDocNo, A.IDGRDocType, A.IDDoc, A.IDGRCurrency, A.IDEREmployee, A.ID, " & pSessionID & _
+   mSAFConnect.ExecuteSQL("INSERT INTO BBooking (DealDate, DocDate, Description, DocNo, SourceDocNo, IDGRDocType, IDDoc, IDGRCurrency, IDEREmployee, ClosingEntry, BTBookingID, SessionID) " & _
+                           "SELECT A.DealDate, A.DocDate, A.Description, A.DocNo, A.SourceDocNo, A.IDGRDocType, A.IDDoc, A.IDGRCurrency, A.IDEREmployee, A.ClosingEntry, A.ID, " & pSessionID & _
                            " FROM BTBooking A " & _
                            " WHERE A.SessionID=" & pSessionID & " AND A.IsOK=1")
 

@@ -1288,6 +1288,9 @@ err_handling:
 
                         Case "HAVING"
 
+                            ' The rows before HAVING are the WHERE part; with none before it, every row.
+                            twhere &= "1 = 1 AND "
+
                             Call ConstructSQL(pIDQuery, CInt(.Field("SortNo")), pCondition, pStatCond, pSwitchDBCR, pNegate, pSubQuery, pSwitchDBCRFields, pDateFilter, True, pFieldMap)
 
                             Exit Do

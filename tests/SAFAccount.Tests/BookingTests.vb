@@ -120,10 +120,11 @@ Public Class BookingTests
         Using h As New TestHost
             Dim hd = Stage(h)
             h.Server.Connect.SetOption(0, "General", "EnterDocLog", True)
+            h.Server.Connect.Run("UPDATE BTBooking SET ClosingEntry=1 WHERE ID=" & hd(0))
             h.Exec("BTBooking", "CheckBTBooking", 0, "SessionID", 5)
             Assert.Equal(True, h.Exec("BTBooking", "SaveRecords", 0, "SessionID", 5).ParamsValue("Result"))
             Dim doc1 As Integer = CInt(h.Scalar("SELECT IDDoc FROM BBooking"))
-            Assert.Equal(1L, CLng(h.Scalar("SELECT COUNT(*) FROM BBooking WHERE SessionID=0 AND BTBookingID=" & hd(0))))
+            Assert.Equal(1L, CLng(h.Scalar("SELECT COUNT(*) FROM BBooking WHERE SessionID=0 AND ClosingEntry=1 AND BTBookingID=" & hd(0))))
             Assert.Equal("1|1", CStr(h.Scalar("SELECT COUNT(*) || '|' || SUM(Amount=150 AND AmountBase=150) FROM BBookingRow")))
             Assert.Equal("0|3", CStr(h.Scalar("SELECT SUM(ID=" & hd(0) & ") || '|' || COUNT(*) FROM BTBooking")))
             Assert.Equal(1L, CLng(h.Scalar("SELECT COUNT(*) FROM BTBookingRow WHERE IDBTBooking=" & hd(1))))
@@ -134,7 +135,7 @@ Public Class BookingTests
             Dim again As Integer = Id(h.Add("BTBooking", "SessionID", 6, "IDDoc", doc1, "IsOK", True))
             h.Add("BTBookingRow", "IDBTBooking", again, "IDD_Account", 1, "IDC_Account", 2, "Amount", 70D, "AmountBase", 70D, "AmountRef", 0D, "Quantity", 0D)
             h.Exec("BTBooking", "SaveRecords", 0, "SessionID", 6)
-            Assert.Equal(again, CInt(h.Scalar("SELECT BTBookingID FROM BBooking")))
+            Assert.Equal(again & "|0", CStr(h.Scalar("SELECT BTBookingID || '|' || ClosingEntry FROM BBooking")))
             Assert.Equal(1L, CLng(h.Scalar("SELECT COUNT(*) FROM SAFLog")))
             ' a certified entry stays beside the new one
             h.Server.Connect.Run("UPDATE BBooking SET IsCertified=1")
@@ -166,6 +167,20 @@ Public Class BookingTests
             o.Field("BookingObject") = "NOSUCHLINK"
             Assert.False(o.Update())
             Assert.Equal("Err_AccInf", ErrorOf(o))
+            ' a new rule's condition is checked on its stored row, also through a link path; a bad one is not stored
+            Assert.NotNull(h.Add("BRAccInf", "Name", "Positive", "IDGRDocType", 1, "BookingObject", "BDBOOKINGOROW", "ExtraCondition", "Amount > 0"))
+            Dim cash As ISAFObject = h.Add("BRAccInf", "Name", "Cash", "IDGRDocType", 1, "BookingObject", "BDBOOKINGOROW", "ExtraCondition", "D_ACCOUNT.Code='1000'")
+            Assert.Equal("", CStr(cash.Execute("CheckExtraCondition", Nothing, Id(cash))))
+            o = h.Server.NewObject("BRAccInf")
+            o.AddNew() : o.Field("Name") = "Typo" : o.Field("IDGRDocType") = 1 : o.Field("BookingObject") = "BDBOOKINGOROW" : o.Field("ExtraCondition") = "Amountt > 0"
+            Assert.False(o.Update())
+            Assert.Equal("Err_ExtraCondition", ErrorOf(o))
+            Assert.Equal(0, CInt(h.Scalar("SELECT COUNT(*) FROM BRAccInf WHERE Name='Typo'")))
+            ' a system rule is not deleted unless the server says so; an ordinary one is
+            h.Server.Connect.Run("INSERT INTO BRAccInf (ID, Name, SAFIndex, IDGRDocType, BookingObject) VALUES (9,'SystemRule','SAF_BOOK1',1,'BDBookingO')")
+            Assert.Equal("Err_SysRecordDelete", Assert.ThrowsAny(Of Exception)(Function() h.Server.InitObject("BRAccInf", "", "ID=9", "").Delete()).Message)
+            Assert.True(h.Server.InitObject("BRAccInf", "", "ID=" & Id(cash), "").Delete())
+            Assert.Equal("SystemRule", CStr(h.Scalar("SELECT Name FROM BRAccInf WHERE ID=9 OR ID=" & Id(cash))))
             ' a system rule (SAFINDEX "SAF...") is saved only when the server says so
             o = h.Server.NewObject("BRAccInf")
             o.AddNew() : o.Field("Name") = "Sys" : o.Field("SAFIndex") = "SAFX"

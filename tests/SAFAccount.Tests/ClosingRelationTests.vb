@@ -115,6 +115,10 @@ Public Class ClosingRelationTests
             h.Server.Connect.ExecuteSQL("UPDATE BQClosingRelationRow SET IDBRAccount=77 WHERE ID=2")
             Assert.True(CBool(MakeQuery(h, order).ParamsValue("Result")))
             Assert.Equal("33.33//55/1 33.33//55/2 33.34//55/3 75/77/55/1 225/77/55/2 150/77/55/3", Rows(h, "Amount, IDD_Account, IDC_Account, IDD_GRProject"))
+            ' the order's rate (read also when the relation is given) takes the unfinished production off the base amounts
+            h.Server.Connect.ExecuteSQL("UPDATE GDocument SET ExchangeRate=1 WHERE ID=" & order)
+            MakeQuery(h, order, "UnfinishedProduction", 100D)
+            Assert.Equal("33.33 33.33 33.34 67.5 202.5 135", Rows(h, "AmountBase"))
         End Using
     End Sub
 

@@ -129,6 +129,10 @@ Public Class ListQueryTests
             Assert.Equal(2.0, CDbl(h.Scalar("SELECT Quantity FROM BPBookingRow WHERE IDD_Account = 1")))
             h.Server.Connect.Run("INSERT INTO BQListRow (IDBQList, SortNo, Field, Condition, Argument) VALUES (@l, 2, '', 'HAVING', ''), (@l, 3, 'Amount', '>', '50')", New Dictionary(Of String, Object) From {{"@l", q}})
             Assert.Equal("107.5", Amounts(h, q))
+            ' HAVING as the first condition row: every row is grouped, then the sums are filtered
+            Dim hv As Integer = List(h, "H", "|HAVING|", "Amount|>|50")
+            h.Add("BQListView", "IDBQList", hv, "Field", "D_ACCOUNT.Code", "IsGrouping", True, "SortNo", 1)
+            Assert.Equal("107.5", Amounts(h, hv))
             Dim p As ISAFParams = h.Exec("BQList", "MakeQuery", q, "SumFields/1/Name", "Amount")
             Assert.Equal(107.5D, CDec(p.ParamsValue("SumFields", 1, "Value")))
             ' views that do not group sort the rows: credit account code, then amount descending

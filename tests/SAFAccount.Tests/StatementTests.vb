@@ -232,6 +232,10 @@ Public Class StatementTests
             Assert.Equal("70;0;100;140", Column(h, "Amount"))
             h.Exec("BPStatement", "SwitchBaseRefFields", 1)
             Assert.Equal("140;0;100;140", Column(h, "AmountBase"))
+            ' switching a second report of the statement leaves the first one's rows
+            Assert.Equal("", save(#1/1/2024#, #12/31/2024#))
+            h.Exec("BPStatement", "SwitchBaseRefFields", 2, "RptCurMode", "REF")
+            Assert.Equal("140;0;100;140", Column(h, "AmountBase"))
             ' without an end date the report says so and computes nothing
             h.Server.Connect.ExecuteSQL("UPDATE BPStatement SET EndDate = NULL")
             Dim cb As New TestCallback
