@@ -118,6 +118,8 @@ Imports Mellaria.SAF.ServFunctions
                         End If
                     End If
 LoopUpdate:
+                    On Error GoTo -1
+                    On Error GoTo 0
                     If (count >= pagRicNumber) Then
                         count = 0
                         If pCallBack IsNot Nothing Then
