@@ -224,6 +224,7 @@ Public Class BDBookingO
             ' value reaches the query text.
             BDBookingO = ParamsValue(pParams, "ID", "1")
         Else
+            If Not cb Is Nothing Then cb.Notify(1001, enuSAFNotifies.safNotifyClose, "", Nothing)
             Exit Function
         End If
 
@@ -269,7 +270,7 @@ Public Class BDBookingO
         End If
 
         If Not cb Is Nothing Then
-            cb.Notify(dUser, enuSAFNotifies.safNotifyIncrementOperation, "", Nothing)
+            cb.Notify(1001, enuSAFNotifies.safNotifyIncrementOperation, "", Nothing)
         End If
 
 
@@ -309,6 +310,7 @@ Public Class BDBookingO
                 ' ends before any rows or relations point at it.
                 If Not .IsValid Then
                     Description = server.Translate("Err_CreateDoc", SAFLanguageEnum.safSysLanguage, SAFLanguageEnum.safLanguageDefault) & vbNewLine & CStr(.Attributes(ISAFObjectAttributeEnum.safObjLastError))
+                    mSAFConnect.ExecuteSQL("DELETE FROM GDocRel WHERE (IDPrevDoc IS NULL OR IDNextDoc IS NULL) AND SessionID=" & SessionID, SQLExecuteEnum.safSQLExecNormal)
                     .Execute("EnableLogging", Nothing, 0)
                     GoTo lEnd
                 End If
