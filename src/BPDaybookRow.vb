@@ -991,9 +991,10 @@ Public Class BPDaybookRow
                 ' anything after it, further dots included, goes whole to the linked object's own
                 ' Field.
                 If InStr(1, pIndex, ".") > 0 Then
-                    ' Both flags are set on this row in one call, before the linked record is
+                    ' Both flags are set on this row, one call each, before the linked record is
                     ' touched, so a linked write never happens without them.
-                    mData.let_Attributes(ISAFObjectAttributeEnum.sdoaLockRecord Or ISAFObjectAttributeEnum.sdoaEntered, True)
+                    mData.let_Attributes(ISAFObjectAttributeEnum.sdoaLockRecord, True)
+                    mData.let_Attributes(ISAFObjectAttributeEnum.sdoaEntered, True)
                     Dim pr As Integer = InStr(1, pIndex, ".")
                     ' If the link field holds Nothing, the next line fails with a null reference.
                     ' The value is then not written, and the lock and entered flags set above stay
