@@ -109,8 +109,8 @@ Partial Public Class BPGLedger
                 Exit Function
             End If
             RecTmp = Nothing
-            If Not Callback.Notify(1001, 2, " ", 15) Then GoTo ErrorReport
-            If Not Callback.Notify(1001, 3, , 0) Then GoTo ErrorReport
+            If Not Callback.Notify(1001, 2, " ", 15) Then GoTo 30300
+            If Not Callback.Notify(1001, 3, , 0) Then GoTo 30300
         End If
 
         ' Rows from an earlier run of this ledger are removed so the inserts start from empty. A
@@ -823,6 +823,8 @@ ErrorReport:
 30300:
         'Cancelled
         ParamsValue(Params, "Cancelled") = True
+        ReportOK = True
+        GoTo ErrorReport
     End Function
 
     ''' <summary>

@@ -199,6 +199,12 @@ Public Class ReportTests
             Assert.Equal("0 0 0", Rows(h, "SELECT (SELECT COUNT(*) FROM BPBalance), (SELECT COUNT(*) FROM BPBalanceRow), (SELECT COUNT(*) FROM BPGLedgerRow WHERE SYS_FLAGS=-111)"))
             Assert.Null(h.Scalar("SELECT name FROM sqlite_master WHERE name='tmpGLedger1'"))
             Assert.Null(h.Exec("BPGLedger", "MakeReport", 0).ParamsValue("Result"))
+            ' cancelled once the opening balance is made: that balance goes, no error shows and the progress closes
+            Dim cb As New TestCallback With {.CancelAt = 3}
+            Assert.Equal(True, h.Exec("BPGLedger", "MakeReport", 1, "CallBack", cb).ParamsValue("Cancelled"))
+            Assert.Empty(cb.Messages)
+            Assert.Equal(0, cb.Kinds.Last())
+            Assert.Equal("0 0", Rows(h, "SELECT (SELECT COUNT(*) FROM BPBalance), (SELECT COUNT(*) FROM BPBalanceRow)"))
         End Using
     End Sub
 

@@ -58,9 +58,11 @@ Public Class TestCallback
     Public ReadOnly Kinds As New List(Of Integer)
     Public Answer As Integer = 6
     Public Values As New Dictionary(Of String, Object)
+    ''' <summary>The number of the notification that the user cancels at (0: none).</summary>
+    Public CancelAt As Integer
     Public Function Notify(id As Integer, kind As Integer, Optional text As String = "", Optional value As Object = Nothing) As Boolean Implements ISAFCallback.Notify
         Kinds.Add(kind)
-        Return True
+        Return Kinds.Count <> CancelAt
     End Function
     Public Function MsgBox(id As Integer, text As String, Optional style As Integer = 0, Optional title As String = "", Optional helpFile As String = "", Optional helpContext As Integer = 0) As Integer Implements ISAFCallback.MsgBox
         Messages.Add(text)
