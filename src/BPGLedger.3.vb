@@ -618,19 +618,20 @@ Partial Public Class BPGLedger
 
             Do While Not .EOF
                 ViewField = CStr(.Field("FieldName"))
-                ' Only fields with a nonzero SortNo whose name occurs in GroupClause are sorted
-                ' on, tested as a case-insensitive substring match. MaxRows numbers the lookup
-                ' aliases X1, X2 and so on.
-                If CInt(.Field("SortNo")) <> 0 And InStr(1, GroupClause, ViewField, CompareMethod.Text) <> 0 Then
+                ' Only grouping fields with a nonzero SortNo are sorted on. MaxRows numbers the
+                ' lookup aliases X1, X2 and so on.
+                If CInt(.Field("SortNo")) <> 0 And CBool(.Field("IsGrouping")) Then
                     MaxRows = MaxRows + 1
 
                     If ViewField = "GRArticle.Code" Then
                         OrderByFields = OrderByFields & ", X" & MaxRows & ".Code"
+                        GroupClause = GroupClause & ", X" & MaxRows & ".Code"
 
                         ViewTables = "(" & ViewTables & ") LEFT JOIN GRArticle X" & MaxRows & _
                            " ON X" & MaxRows & ".ID=A.IDGRArticle"
                     ElseIf ViewField = "BRAccount.Code" Or ViewField = "GRCompany.Code" Or ViewField = "GRProject.Code" Or ViewField = "GRDepartment.Code" Or ViewField = "DRStore.Code" Then
                         OrderByFields = OrderByFields & ", X" & MaxRows & ".Code"
+                        GroupClause = GroupClause & ", X" & MaxRows & ".Code"
 
                         ViewTables = "(" & ViewTables & ") LEFT JOIN " & _
                                     Left(ViewField, Len(ViewField) - 5) & " X" & MaxRows & _
@@ -697,6 +698,7 @@ L4:
 L5:
         ' Cancel path: records the cancellation in Params for the caller.
         ParamsValue(Params, "Cancelled") = True
+        GoTo L4
     End Function
 #End Region
 
