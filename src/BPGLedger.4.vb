@@ -18,11 +18,16 @@ Partial Public Class BPGLedger
 3:          SAFServFunctions.ParamsValue(Params, "ReturnID") = data.Field("ID")
 4:      End If
 err_:
+        Dim errNum As Integer = Err.Number
+        Dim errSrc As String = Err.Source
+        Dim errDesc As String = Err.Description
         ' Both the normal path and any error reach this cleanup, and errors raised during cleanup
         ' are ignored.
         On Error Resume Next
 5:      data = Nothing
 6:      sdata = Nothing
+        On Error GoTo 0
+        If errNum <> 0 Then Err.Raise(errNum, errSrc, errDesc)
     End Function
 
     Function SwitchBaseRefFields(ByRef pParams As SAFParamsTypeLib.ISAFParams)
