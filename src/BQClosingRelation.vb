@@ -926,8 +926,8 @@ Error_Message:
             CB.MsgBox(0, SStr(safStrings.str_ErrCompute, Err.Description), SAFTypeLibNET.SAFMsgBoxStyle.SAFMsgError, "", "", 0)
         End If
 
-        ' Errors are reported through CB and still return True.
-        MakeQuery = True
+        ' Errors are reported through CB and return False.
+        MakeQuery = False
         GoTo Exit_Handler
     End Function
 
