@@ -67,6 +67,10 @@ err_:
                 If paramValues.Count = 0 Then
                     Return CDec(SAF.ServFunctions.SAFServFunctions.ParamsValue(mParams, "SumAmount"))
                 End If
+                If paramValues.Count < 2 Then
+                    mError = SStr(safStrings.str_ErrBRPeriodNotFound, "")
+                    Return 0
+                End If
 
                 ' Find BRPeriod record
                 Dim oBRPeriod As ISAFObject
