@@ -1287,7 +1287,7 @@ Public Class BQStatementRow
 
             'Se non ho passato una connessione allora non devo creare l'oggetto base.
             'Lo crerà in un secondo momento il padre
-            If mData Is Nothing Then 'Se devo agganciare un oggetto steso a manina non devo inizializzare mData >> vedi SAFREF po
+            If mData Is Nothing AndAlso mSAFConnect IsNot Nothing Then 'Se devo agganciare un oggetto steso a manina non devo inizializzare mData >> vedi SAFREF po
                 ' mData is created only once. Because InitFields runs only here, the field layout
                 ' is built once for each wrapped object.
                 mData = mSAFConnect.GetISAFObjectImpl()
