@@ -21,7 +21,7 @@ Public Class BRAccount
     Private mParent As ISAFObject
 
     ''' <summary>
-    ''' Filled only by IsValid and read back through the SAFLastErrorDescription attribute.
+    ''' Filled by IsValid and by a failed Update, and read back through the SAFLastErrorDescription attribute.
     ''' </summary>
     Private mErrorDescription As String = ""
 
@@ -467,6 +467,7 @@ Public Class BRAccount
             CancelUpdate()
             mData.Attributes(ISAFObjectAttributeEnum.SAFFromRelationInsert) = False
             mData.Attributes(ISAFObjectAttributeEnum.SAFLastErrorDescription) = vResult
+            mErrorDescription = vResult
             Return False
         End If
         ' Only the inner Update writes the record, so its result is the save result.
@@ -631,8 +632,8 @@ Public Class BRAccount
         Get
             ' Several attributes are answered here rather than by the inner object. SAFToSave
             ' and SAFMemberQuery are always False and SAFType is always 53.
-            ' SAFLastErrorDescription returns the message IsValid stored in mErrorDescription,
-            ' not the text Update writes to the inner object. Every other attribute falls
+            ' SAFLastErrorDescription returns the last message IsValid or Update stored in
+            ' mErrorDescription. Every other attribute falls
             ' through to mData.
             Select Case index
                 Case ISAFObjectAttributeEnum.SAFParams

@@ -36,7 +36,10 @@ Public Class RegisterTests
             ' the same Code, or the same DXCode, is refused by CheckUniqueFields with its text; no Code by IsValid
             Assert.Contains("'1000' is already used", Save(h.Server.NewObject("BRAccount"), "Code", "1000", "Name", "Again"))
             Assert.Contains("DXCODE", Save(h.Server.NewObject("BRAccount"), "Code", "2000", "DXCode", a.Field("DXCode")))
-            Assert.Equal("CodeErr_MustHaveAValue", Save(h.Server.NewObject("BRAccount"), "Name", "No code"))
+            Dim noCode As ISAFObject = h.Server.NewObject("BRAccount")
+            Assert.Equal("CodeErr_MustHaveAValue", Save(noCode, "Name", "No code"))
+            ' given a taken Code next, the same object tells of that, not of the earlier refusal
+            Assert.Contains("'1000' is already used", Save(noCode, "Code", "1000"))
             Assert.Equal(1, CInt(h.Scalar("SELECT COUNT(*) FROM BRAccount")))
             ' a given DXCode is kept, or replaced by Code when GDocument/UpdateRegisterXML is on
             Assert.Equal("", Save(h.Server.NewObject("BRAccount"), "Code", "2000", "DXCode", "X2"))
