@@ -41,7 +41,7 @@ Imports Mellaria.SAF.ServFunctions
                 ' changes every table and column name used here.
                 Dim nameCatRel As String = Left(ISAFObject_SAFType, Len(ISAFObject_SAFType) - 3)
                 Dim mySAFRecordSet As Mellaria.SAF.SAFTypeLibNET.ISAFObject
-                If Trim(CStr(mData.Field("Category"))) <> "" Then
+                If Not IsDBNull(mData.Field("Category")) AndAlso Trim(CStr(mData.Field("Category"))) <> "" Then
                     ' A row comes back only when some group of links, taken under the conditions
                     ' below, holds more than one link to categories carrying this record's trimmed
                     ' name. Any row at all fails validation. Single quotes in the name are doubled
@@ -231,7 +231,7 @@ Imports Mellaria.SAF.ServFunctions
     Private Function ISAFObject_Update() As Boolean Implements Mellaria.SAF.SAFTypeLibNET.ISAFObject.Update
         ' An empty DXCode is generated. A filled one is overwritten with Code only when the
         ' UpdateRegisterXML user option is on.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
             mData.Field("DXCode") = mData.Field("Code")
@@ -251,6 +251,7 @@ Imports Mellaria.SAF.ServFunctions
 			ISAFObject_CancelUpdate()
 			mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.PROPERTY_refreshRecordSet) = False
 			mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.PROPERTY_lastErrorDescription) = pError
+			mErrorDescription = pError
 			Return False
 		End If
 		ISAFObject_Update = mData.Update
