@@ -197,7 +197,7 @@ Public Class BRAccountType
         ' DXCode is settled before CheckUniqueFields runs, so the duplicate check sees the value
         ' that will be saved. An empty DXCode is generated, and otherwise the user option can
         ' replace it with Code.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = GetDXCode(mData, "")
         ElseIf mSAFConnect.GetUserOption(Nothing, "GDocument", "UpdateRegisterXML", 0, False) Then
             mData.Field("DXCode") = mData.Field("Code")
@@ -213,11 +213,12 @@ Public Class BRAccountType
         Dim msg As String = CheckUniqueFields(mData)
         If msg <> "" Then
             ' On a duplicate, the pending edit is cancelled and the dirty flag cleared, and
-            ' mData.Update is never reached. The message is stored on mData, not in
+            ' mData.Update is never reached. The message is stored on mData and in
             ' mErrorDescription.
             ISAFObject_CancelUpdate()
             mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.ATT_OBJECT_ISDIRTY) = False
             mData.Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFObjectAttributeEnum.ATT_OBJECT_ERRORDESCRIPTION) = msg
+            mErrorDescription = msg
             Return False
         End If
         rc = mData.Update()
