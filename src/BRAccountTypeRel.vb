@@ -80,7 +80,7 @@ Public Class BRAccountTypeRel
         pField = pFields.newField
         With pField
             .Name = "SYS_FLAGS"
-            .FType = SAFDataType.dtSAFTime
+            .FType = SAFDataType.dtSAFNumeric
             .Attributes(Mellaria.SAF.SAFTypeLibNET.ISAFFieldAttributeEnum.saffaSys) = True
         End With
         Call pFields.Add(pField)

@@ -17,7 +17,6 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         dtSAFChar = 10
         dtSAFLink = 1000
         dtSAFNumeric = 4
-        dtSAFTime = 3
         dtStretch = 10
         dtString = 10
         dtTimestamp = 8
