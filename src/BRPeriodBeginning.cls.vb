@@ -225,7 +225,7 @@ Public Class BRPeriodBeginning
         ' An empty DXCode is generated. A filled one is kept unless the UpdateRegisterXML user
         ' option is on, in which case it is replaced by Code. A DXCode generated in this save is
         ' never overwritten by Code in the same save.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False) Then
             mData.Field("DXCode") = mData.Field("Code")
