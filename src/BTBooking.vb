@@ -74,10 +74,10 @@ Public Class BTBooking
    strWhere = "(R.Amount <> 0 OR R.AmountBase <> 0 OR R.AmountRef <> 0 OR R.Quantity <> 0)"
    UserID = mSAFConnect.UserID
 
-   ' This runs before BeginTrans, so it is not part of the transaction below. Entries with
+   ' This runs after BeginTrans, so it is part of the transaction below. Entries with
    ' IsCertified other than 0 are kept.
-   If Not SAFServFunctions.SQLDelete(mSAFConnect, "DELETE FROM BBooking WHERE BBooking.IsCertified=0 AND EXISTS(SELECT * FROM BTBooking X WHERE BBooking.IDDoc=X.IDDoc AND X.SessionID=" & pSessionID & ")") Then GoTo e_Err
    mSAFConnect.BeginTrans(SAFTransactionType.satNoLogSave)
+   If Not SAFServFunctions.SQLDelete(mSAFConnect, "DELETE FROM BBooking WHERE BBooking.IsCertified=0 AND EXISTS(SELECT * FROM BTBooking X WHERE BBooking.IDDoc=X.IDDoc AND X.SessionID=" & pSessionID & ")") Then GoTo e_Err
 
    ' Only headers marked OK by CheckBTBooking are posted. BTBookingID keeps the source ID so the
    ' row insert can join back to it, and SessionID marks the headers created by this run.
@@ -192,8 +192,9 @@ e_Err:
 
    ' A header is OK only if it has at least one row, no non-zero row lacks a debit or credit
    ' account, and no non-zero row misses a code that its accounts require. Mid(..., 5) strips the
-   ' leading " OR ". With no enabled requirement, the last test is left out. This statement only
-   ' ever sets IsOK to 1.
+   ' leading " OR ". With no enabled requirement, the last test is left out. IsOK is cleared
+   ' first, so a header that passed an earlier check is checked again.
+   mSAFConnect.ExecuteSQL("UPDATE BTBooking SET IsOK = 0 WHERE SessionID=" & pSessionID)
    mSAFConnect.ExecuteSQL("UPDATE B SET IsOK = 1 FROM BTBooking B WHERE B.SessionID=" & pSessionID & " AND EXISTS (SELECT * FROM BTBookingRow R WHERE B.ID=R.IDBTBooking) AND NOT EXISTS (SELECT * FROM BTBookingRow R WHERE B.ID=R.IDBTBooking AND " & strWh & " AND (R.IDD_Account IS NULL OR R.IDC_Account IS NULL))" & If(Trim(strWhere) <> "", " AND NOT EXISTS (SELECT R.ID FROM BTBookingRow R, BRAccount DA, BRAccount CA WHERE B.ID=R.IDBTBooking AND " & strWh & " AND DA.ID=R.IDD_Account AND CA.ID=R.IDC_Account AND (" & Mid(strWhere, 5) & "))", ""))
 
    ' The LEFT JOINs keep rows whose accounts are missing, so those rows still get the

@@ -112,6 +112,10 @@ Public Class BookingTests
             h.Server.Connect.SetOption(0, "AccRegister", "GRTAX", False)
             h.Exec("BTBooking", "CheckBTBooking", 0, "SessionID", 5)
             Assert.Equal(1L, CLng(h.Scalar("SELECT IsOK FROM BTBooking WHERE ID=" & hd(1))))
+            ' a header that passed before is checked again: with the project demanded once more it is no longer OK
+            h.Server.Connect.SetOption(0, "AccRegister", "GRPROJECT", True)
+            h.Exec("BTBooking", "CheckBTBooking", 0, "SessionID", 5)
+            Assert.Equal(0L, CLng(h.Scalar("SELECT IsOK FROM BTBooking WHERE ID=" & hd(1))))
         End Using
     End Sub
 
