@@ -150,7 +150,7 @@ end if
 		Dim t As String
 		
 		' Yields the current culture's date separator.
-		t = Format(0, "/")
+		t = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator
 		
 		Dim Result As Object
 		Result = Split(Text, t, -1, CompareMethod.Text)
