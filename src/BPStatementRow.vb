@@ -238,8 +238,10 @@ End Function
       If IsReference(Value) AndAlso Not TypeOf Value Is String Then
         mData.Field(pIndex) = Value
       ElseIf InStr(1, pIndex, ".") > 0 Then
-        ' These two attributes are switched on in mData before the child field is written.
-        mData.let_Attributes(ISAFObjectAttributeEnum.sysnObject_AllCriteria Or ISAFObjectAttributeEnum.sysnObject_PersistentChildObject, True)
+        ' These two attributes are switched on in mData, one call each, before the child
+        ' field is written.
+        mData.let_Attributes(ISAFObjectAttributeEnum.sysnObject_AllCriteria, True)
+        mData.let_Attributes(ISAFObjectAttributeEnum.sysnObject_PersistentChildObject, True)
         Dim pos As Integer = InStr(1, pIndex, ".")
 
         Dim o As ISAFObject

@@ -1172,10 +1172,11 @@ Public Class BQStatementRow
             If IsReference(Value) AndAlso Not TypeOf Value Is String Then
                 mData.Field(pIndex) = Value
             ElseIf InStr(1, pIndex, ".") > 0 Then
-                ' All links must be readable before the linked object is fetched by name. This
-                ' flag is never reset here, so it stays on mData after the first dotted
-                ' assignment.
-                mData.let_Attributes(ISAFO_AllAttributes Or ISAFO_LookIntoAllLinks, True)
+                ' All links must be readable before the linked object is fetched by name. These
+                ' flags are set one call each and never reset here, so they stay on mData after
+                ' the first dotted assignment.
+                mData.let_Attributes(ISAFO_AllAttributes, True)
+                mData.let_Attributes(ISAFO_LookIntoAllLinks, True)
 
                 Dim I As Integer
                 Dim Obj As ISAFObject
