@@ -873,7 +873,7 @@ SortirError:
     'Actualizar
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
 
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
             mData.Field("DXCode") = mData.Field("Code")

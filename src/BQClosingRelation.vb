@@ -1353,7 +1353,7 @@ Error_Message:
 
     Private Function Update() As Boolean Implements SAFTypeLibNET.ISAFObject.Update
         ' An empty DXCode is generated. Otherwise the option copies Code into it.
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = SAFServFunctions.GetDXCode(mData, "")
         ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
             mData.Field("DXCode") = mData.Field("Code")

@@ -26,7 +26,7 @@ Imports Mellaria.SAF.SAFParamsTypeLib
     Private Function ISAFObject_Update() As Boolean Implements ISAFObject.Update
         Dim sUniqueError As String
 
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = GetDXCode(mData, "")
         ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML", 0, False)) Then
             mData.Field("DXCode") = mData.Field("Code")

@@ -90,7 +90,7 @@ AssignAndExit:
 		Dim iResult As String
 
         ' assign DXCode, this should prevent duplicate keys between statements if code is escaped
-        If CStr(mData.Field("DXCode")) = "" Then
+        If IsDBNull(mData.Field("DXCode")) OrElse CStr(mData.Field("DXCode")) = "" Then
             mData.Field("DXCode") = GetDXCode(mData, "")
         ElseIf CBool(mSAFConnect.GetUserOption(0, "GDocument", "UpdateRegisterXML")) Then
             mData.Field("DXCode") = mData.Field("Code")
