@@ -1,4 +1,4 @@
-' Issue 6: the journal (BBooking, BBookingRow), its staging and posting (BTBooking, BTBookingRow), the booking rules (BRAccInf).
+' The journal (BBooking, BBookingRow), its staging and posting (BTBooking, BTBookingRow), the booking rules (BRAccInf).
 Public Class BookingTests
 
     Private Shared Function NewDoc(ByVal h As TestHost, ByVal certified As Integer) As Integer

@@ -1,4 +1,4 @@
-''' <summary>Budgets (issue 11): BQBudget with its rows BQBudgetRow, formulas, the budget query, the report BPBudget.</summary>
+''' <summary>Budgets: BQBudget with its rows BQBudgetRow, formulas, the budget query, the report BPBudget.</summary>
 Public Class BudgetTests
 
     Private Shared Sub Sql(ByVal h As TestHost, ByVal text As String)

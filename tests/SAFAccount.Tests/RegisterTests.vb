@@ -1,4 +1,4 @@
-' The account registers and periods (issue 5): saves, merges and period computation through the module's classes.
+' The account registers and periods: saves, merges and period computation through the module's classes.
 Public Class RegisterTests
 
     ''' <summary>AddNew, fields, Update through the class; "" when saved, else the error text the caller reads

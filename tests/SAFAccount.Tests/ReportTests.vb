@@ -88,7 +88,7 @@ Public Class ReportTests
         Return CStr(o.Attributes(ISAFObjectAttributeEnum.SAFLastErrorDescription))
     End Function
 
-    ' ---- job 1: saving a definition, AfterUpdate ----------------------------------------------------------
+    ' ---- saving a definition, AfterUpdate ----------------------------------------------------------
 
     <Fact>
     Public Sub DefinitionsSaveBehindTheLicenceAndKeepIDsAndCodesInStep()
@@ -116,7 +116,7 @@ Public Class ReportTests
         End Using
     End Sub
 
-    ' ---- job 2: the balance --------------------------------------------------------------------------------
+    ' ---- the balance --------------------------------------------------------------------------------
 
     <Fact>
     Public Sub BalanceNetsEachAccountByItsTypeUpToTheEndDate()
@@ -182,7 +182,7 @@ Public Class ReportTests
         End Using
     End Sub
 
-    ' ---- job 3: the general ledger ---------------------------------------------------------------------------
+    ' ---- the general ledger ---------------------------------------------------------------------------
 
     Private Const LedgerCols As String = "SELECT IDBRAccount, IDGRCurrency, Type, IDCorrespBRAccount, DebitIB, CreditIB, DebitFlow, CreditFlow, DebitFB, CreditFB FROM BPGLedgerRow WHERE IDBPGLedger="
 
@@ -244,7 +244,7 @@ Public Class ReportTests
         End Using
     End Sub
 
-    ' ---- job 4: the daybook ----------------------------------------------------------------------------------
+    ' ---- the daybook ----------------------------------------------------------------------------------
 
     <Fact>
     Public Sub DaybookGroupsAndSortsTheBookingLinesPerView()
@@ -266,7 +266,7 @@ Public Class ReportTests
         End Using
     End Sub
 
-    ' ---- job 5: base and reference amounts switched ----------------------------------------------------------
+    ' ---- base and reference amounts switched ----------------------------------------------------------
 
     <Fact>
     Public Sub SwitchBaseRefFieldsSwapsTheAmountsOfEachReportOnce()
@@ -285,7 +285,7 @@ Public Class ReportTests
         End Using
     End Sub
 
-    ' ---- job 6: view rows ---------------------------------------------------------------------------------------
+    ' ---- view rows ---------------------------------------------------------------------------------------
 
     <Fact>
     Public Sub ViewRowsAreNumberedOpenedInOrderAndMoved()
@@ -318,7 +318,7 @@ Public Class ReportTests
         End Using
     End Sub
 
-    ' ---- job 7: flow rows ----------------------------------------------------------------------------------------
+    ' ---- flow rows ----------------------------------------------------------------------------------------
 
     <Fact>
     Public Sub FlowRowsSaveAsRecords()
