@@ -91,7 +91,7 @@ Partial Public Class BPGLedger
         If Not Callback Is Nothing Then
             ' A False return from Notify means the user cancelled. Nothing has been changed yet,
             ' so the function just returns.
-            If Not Callback.Notify(1001, 2, , 15) Then Exit Function
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFStart, , 15) Then Exit Function
         End If
 
         ' "And" evaluates both sides, so the user option is read even without a callback. The
@@ -109,15 +109,15 @@ Partial Public Class BPGLedger
                 Exit Function
             End If
             RecTmp = Nothing
-            If Not Callback.Notify(1001, 2, " ", 15) Then GoTo 30300
-            If Not Callback.Notify(1001, 3, , 0) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFStart, " ", 15) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , 0) Then GoTo 30300
         End If
 
         ' Rows from an earlier run of this ledger are removed so the inserts start from empty. A
         ' failed delete aborts the run.
         If Not SQLDelete(mSAFConnect, "DELETE FROM BPGLedgerRow WHERE IDBPGLedger=" & Rec.Field("ID")) Then GoTo ErrorReport
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
         End If
 
         'Fields in GL
@@ -171,7 +171,7 @@ Partial Public Class BPGLedger
         End If
 
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
         End If
 
         SafUser = mSAFConnect.UserID
@@ -422,8 +422,8 @@ Partial Public Class BPGLedger
             ' There are two progress steps here and one in each half of the other branch, so both
             ' branches advance the progress bar equally.
             If Not Callback Is Nothing Then
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
             End If
 
         Else
@@ -433,13 +433,13 @@ Partial Public Class BPGLedger
              "WHERE B.ID=R.IDBBooking AND A.ID=R.IDD_Account AND A.ID=REL.IDBRAccount AND REL.IDBRAccountType=" & fltIDBRAccountType & WhereBPB & WhereAB & WhereBB & WhereCatDeb)
 
             If Not Callback Is Nothing Then
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
             End If
             'not account types
             mSAFConnect.ExecuteSQL("INSERT INTO " & TmpTable & " (BRowID, DocID, DocNo, SourceDocNo, DealDate, IDBRAccount, IDGRCurrency, ReqGRCurrency" & InsFields & ", DQ, CQ, DA, DABase, DARef, CA, CABase, CARef) SELECT R.ID, B.IDDoc, B.DocNo, B.SourceDocNo, B.DealDate, A.ID, B.IDGRCurrency, 0" & SelFieldsDeb & ", R.Quantity, 0, R.Amount, R.AmountBase, R.AmountRef, 0, 0, 0 FROM BBooking B, BBookingRow R, BRAccount A WHERE B.ID=R.IDBBooking AND A.ID=R.IDD_Account AND NOT EXISTS(SELECT * FROM BRAccountTypeRel X WHERE A.ID=X.IDBRAccount AND X.IDBRAccountType=" & fltIDBRAccountType & ")" & WhereBPB & WhereAB & WhereBB & WhereCatDeb)
 
             If Not Callback Is Nothing Then
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
             End If
         End If
 
@@ -449,19 +449,19 @@ Partial Public Class BPGLedger
             'transactions
             mSAFConnect.ExecuteSQL("INSERT INTO " & TmpTable & " (BRowID, DocID, DocNo, SourceDocNo, DealDate, IDBRAccount, IDGRCurrency, ReqGRCurrency" & InsFields & ", DQ, CQ, DA, DABase, DARef, CA, CABase, CARef) SELECT R.ID, B.IDDoc, B.DocNo, B.SourceDocNo, B.DealDate, A.ID, B.IDGRCurrency, 0" & SelFieldsCre & ", 0, R.Quantity, 0, 0, 0, R.Amount, R.AmountBase, R.AmountRef FROM BBooking B, BBookingRow R, BRAccount A WHERE B.ID=R.IDBBooking AND A.ID=R.IDC_Account" & WhereBPB & WhereAB & WhereBBCre & WhereCatCre)
             If Not Callback Is Nothing Then
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
             End If
         Else
             mSAFConnect.ExecuteSQL("INSERT INTO " & TmpTable & " (BRowID, DocID, DocNo, SourceDocNo, DealDate, IDBRAccount, IDGRCurrency, ReqGRCurrency" & InsFields & ", DQ, CQ, DA, DABase, DARef, CA, CABase, CARef) SELECT R.ID, B.IDDoc, B.DocNo, B.SourceDocNo, B.DealDate, A.ID, (case when REL.ReqGRCurrency=1 then B.IDGRCurrency else NULL end), REL.ReqGRCurrency" & SelFieldsWhere & ", 0, R.Quantity, 0, 0, 0, R.Amount, R.AmountBase, R.AmountRef FROM BBooking B, BBookingRow R, BRAccount A, BRAccountTypeRel REL WHERE B.ID=R.IDBBooking AND A.ID=R.IDC_Account AND A.ID=REL.IDBRAccount AND REL.IDBRAccountType=" & fltIDBRAccountType & WhereBPB & WhereAB & WhereBBCre & WhereCatCre)
             If Not Callback Is Nothing Then
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
             End If
 
             'not account types
             mSAFConnect.ExecuteSQL("INSERT INTO " & TmpTable & " (BRowID, DocID, DocNo, SourceDocNo, DealDate, IDBRAccount, IDGRCurrency, ReqGRCurrency" & InsFields & ", DQ, CQ, DA, DABase, DARef, CA, CABase, CARef) SELECT R.ID, B.IDDoc, B.DocNo, B.SourceDocNo, B.DealDate, A.ID, B.IDGRCurrency, 0" & SelFieldsCre & ", 0, R.Quantity, 0, 0, 0, R.Amount, R.AmountBase, R.AmountRef FROM BBooking B, BBookingRow R, BRAccount A WHERE B.ID=R.IDBBooking AND A.ID=R.IDC_Account AND NOT EXISTS(SELECT * FROM BRAccountTypeRel X WHERE A.ID=X.IDBRAccount AND X.IDBRAccountType=" & fltIDBRAccountType & ")" & WhereBPB & WhereAB & WhereBBCre & WhereCatCre)
             If Not Callback Is Nothing Then
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
             End If
         End If
 
@@ -483,12 +483,12 @@ Partial Public Class BPGLedger
                 IDBPGL & ", T.DocID, " & SafUser & ", T.DocNo, T.SourceDocNo, T.DealDate, R.IDBRAccount, R.IDGRCurrency, R.ReqGRCurrency" & SelFieldsIB & ", R.DebitQuantity, R.CreditQuantity, T.DQ, T.CQ, R.DebitAmount, R.DebitAmountBase, R.DebitAmountRef, R.CreditAmount, R.CreditAmountBase, R.CreditAmountRef, T.DA, T.DABase, T.DARef, T.CA, T.CABase, T.CARef" & _
                 " FROM BPBalanceRow R, " & TmpTable & " T WHERE R.IDBRAccount=T.IDBRAccount AND R.IDBPBalance=" & IDBPB)
                 If Not Callback Is Nothing Then
-                    If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                    If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
                 End If
                 '2. do the |(other side) outer join with transactions
                 mSAFConnect.ExecuteSQL("INSERT INTO BPGLedgerRow (SYS_FLAGS, IDBBookingRow, IDBPGLedger, IDGDocument, IDSAFUser, DocNo, SourceDocNo, DealDate, IDBRAccount, IDGRCurrency, ReqGRCurrency" & InsFields & ", DebitQIB, CreditQIB, DebitQFlow, CreditQFlow, DebitIB, DebitIBBase, DebitIBRef, CreditIB, CreditIBBase, CreditIBRef, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef) SELECT -111, NULL, " & IDBPGL & ", NULL, " & SafUser & ", 0, '', " & SQLDate(0) & ", R.IDBRAccount, R.IDGRCurrency, R.ReqGRCurrency" & SelFieldsID & ", R.DebitQuantity, R.CreditQuantity, 0, 0, R.DebitAmount, R.DebitAmountBase, R.DebitAmountRef, R.CreditAmount, R.CreditAmountBase, R.CreditAmountRef, 0, 0, 0, 0, 0, 0 FROM BPBalanceRow R WHERE R.IDBPBalance=" & IDBPB & " AND NOT EXISTS (SELECT * FROM " & TmpTable & " T WHERE T.IDBRAccount=R.IDBRAccount)")
                 If Not Callback Is Nothing Then
-                    If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                    If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
                 End If
                 '3. do inner join with transactions
                 mSAFConnect.ExecuteSQL("INSERT INTO BPGLedgerRow (SYS_FLAGS, IDBBookingRow, IDBPGLedger, IDGDocument, IDSAFUser, DocNo, SourceDocNo, DealDate, IDBRAccount, IDGRCurrency, ReqGRCurrency" & InsFields & ", DebitQIB, CreditQIB, DebitQFlow, CreditQFlow, DebitIB, DebitIBBase, DebitIBRef, CreditIB, CreditIBBase, CreditIBRef, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef) SELECT -111, T.BRowID, " & IDBPGL & ", T.DocID, " & SafUser & ", T.DocNo, T.SourceDocNo, T.DealDate, T.IDBRAccount, T.IDGRCurrency, T.ReqGRCurrency" & SelFieldsIB & ", 0, 0, T.DQ, T.CQ, 0, 0, 0, 0, 0, 0, T.DA, T.DABase, T.DARef, T.CA, T.CABase, T.CARef FROM " & TmpTable & " T WHERE NOT EXISTS (SELECT * FROM BPBalanceRow R WHERE R.IDBRAccount=T.IDBRAccount AND R.IDBPBalance=" & IDBPB & ")")
@@ -501,13 +501,13 @@ Partial Public Class BPGLedger
                 ' flow joins a balance row only when every required part matches, using the same
                 ' test as WhereAPB.
                 If Not Callback Is Nothing Then
-                    If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                    If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
                 End If
                 '2. do the |(other side) outer join with transactions
                 mSAFConnect.ExecuteSQL("INSERT INTO BPGLedgerRow (SYS_FLAGS, IDBBookingRow, IDBPGLedger, IDGDocument, IDSAFUser, DocNo, SourceDocNo, DealDate, IDBRAccount, IDGRCurrency, ReqGRCurrency" & InsFields & ", DebitQIB, CreditQIB, DebitQFlow, CreditQFlow, DebitIB, DebitIBBase, DebitIBRef, CreditIB, CreditIBBase, CreditIBRef, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef) SELECT -111, NULL, " & IDBPGL & ", NULL, " & SafUser & ", 0, '', " & SQLDate(0) & ", R.IDBRAccount, R.IDGRCurrency, R.ReqGRCurrency" & SelFieldsID & ", R.DebitQuantity, R.CreditQuantity, 0, 0, R.DebitAmount, R.DebitAmountBase, R.DebitAmountRef, R.CreditAmount, R.CreditAmountBase, R.CreditAmountRef, 0, 0, 0, 0, 0, 0" & _
                 " FROM BPBalanceRow R WHERE R.IDBPBalance=" & IDBPB & " AND NOT EXISTS (SELECT * FROM " & TmpTable & " T WHERE T.IDBRAccount=R.IDBRAccount AND (R.ReqGRCurrency=0 OR (R.ReqGRCurrency=1 AND (R.IDGRCurrency=T.IDGRCurrency OR (R.IDGRCurrency IS NULL AND T.IDGRCurrency IS NULL))))" & WhereAPB & ")")
                 If Not Callback Is Nothing Then
-                    If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                    If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
                 End If
                 '3. do inner join with transactions
                 mSAFConnect.ExecuteSQL("INSERT INTO BPGLedgerRow (SYS_FLAGS, IDBBookingRow, IDBPGLedger, IDGDocument, IDSAFUser, DocNo, SourceDocNo, DealDate, IDBRAccount, IDGRCurrency, ReqGRCurrency" & InsFields & ", DebitQIB, CreditQIB, DebitQFlow, CreditQFlow, DebitIB, DebitIBBase, DebitIBRef, CreditIB, CreditIBBase, CreditIBRef, DebitFlow, DebitFlowBase, DebitFlowRef, CreditFlow, CreditFlowBase, CreditFlowRef) SELECT -111, T.BRowID, " & IDBPGL & ", T.DocID, " & SafUser & ", T.DocNo, T.SourceDocNo, T.DealDate, T.IDBRAccount, T.IDGRCurrency, T.ReqGRCurrency" & SelFieldsIB & ", 0, 0, T.DQ, T.CQ, 0, 0, 0, 0, 0, 0, T.DA, T.DABase, T.DARef, T.CA, T.CABase, T.CARef FROM " & TmpTable & " T WHERE NOT EXISTS (SELECT * FROM BPBalanceRow R WHERE R.IDBRAccount=T.IDBRAccount AND R.IDBPBalance=" & IDBPB & " AND (R.ReqGRCurrency=0 OR (R.ReqGRCurrency=1 AND (R.IDGRCurrency=T.IDGRCurrency OR (R.IDGRCurrency IS NULL AND T.IDGRCurrency IS NULL))))" & WhereAPB & ")")
@@ -516,7 +516,7 @@ Partial Public Class BPGLedger
             'Insert the all transactions if there were no balance
             'transactions / not transactions seems the same, but because of |(other side) join, they are differently sorted
             If Not Callback Is Nothing Then
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
             End If
 
             ' Without an opening balance only flows are stored, and the IB columns are zero.
@@ -525,12 +525,12 @@ Partial Public Class BPGLedger
                 " FROM " & TmpTable & " T")
 
             If Not Callback Is Nothing Then
-                If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+                If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
             End If
         End If
 
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
         End If
 
         'create new balance 
@@ -576,7 +576,7 @@ Partial Public Class BPGLedger
         IDBPB = RecPB.Field("ID")
 
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
         End If
 
         ' Rows whose amounts are all zero are removed. With HideRefDifference, the Ref columns are
@@ -598,7 +598,7 @@ Partial Public Class BPGLedger
         End If
 
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
         End If
 
         'change diference with another query. Set indbrtype
@@ -613,8 +613,8 @@ Partial Public Class BPGLedger
         End If
 
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
         End If
 
         ' The corresponding account and dimensions come from the other side of the booking. A row
@@ -626,7 +626,7 @@ Partial Public Class BPGLedger
         SQLUpdate(mSAFConnect, "UPDATE R SET IDCorrespBRAccount=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_Account else BR.IDC_Account end), IDCorrespGRCompany=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_GRCompany else BR.IDC_GRCompany end), IDCorrespGRProject=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_GRProject else BR.IDC_GRProject end), IDCorrespGRDepartment=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_GRDepartment else BR.IDC_GRDepartment end), IDCorrespDRStore=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_DRStore else BR.IDC_DRStore end), IDCorrespGRArticle=BR.IDGRArticle, IDCorrespGRTax=BR.IDGRTax, IDCorrespEREmployee=B.IDEREmployee, IDCorrespWorker=BR.IDWorker, IDGRCurrency=(case when R.ReqGRCurrency=1 then R.IDGRCurrency else NULL end), IDCorrespGARegister1=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_GARegister1 else BR.IDC_GARegister1 end), IDCorrespGARegister2=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_GARegister2 else BR.IDC_GARegister2 end), IDCorrespGARegister3=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_GARegister3 else BR.IDC_GARegister3 end), IDCorrespGARegister4=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_GARegister4 else BR.IDC_GARegister4 end), IDCorrespGARegister5=(case when R.DebitFlowBase=0 and R.DebitQFlow=0 then BR.IDD_GARegister5 else BR.IDC_GARegister5 end), IDCorrespGBRegister1=BR.IDGBRegister1, IDCorrespGBRegister2=BR.IDGBRegister2, IDCorrespGBRegister3=BR.IDGBRegister3, IDCorrespGBRegister4=BR.IDGBRegister4, IDCorrespGBRegister5=BR.IDGBRegister5, DebitIB=(case when R.ReqGRCurrency=1 then R.DebitIB else R.DebitIBBase end), CreditIB=(case when R.ReqGRCurrency=1 then R.CreditIB else R.CreditIBBase end), DebitFlow=(case when R.ReqGRCurrency=1 then R.DebitFlow else R.DebitFlowBase end), CreditFlow=(case when R.ReqGRCurrency=1 then R.CreditFlow else R.CreditFlowBase end), DebitFB=(case when R.ReqGRCurrency=1 then R.DebitFB else R.DebitFBBase end), CreditFB=(case when R.ReqGRCurrency=1 then R.CreditFB else R.CreditFBBase end) FROM BPGLedgerRow R, BBookingRow BR, BBooking B WHERE IDBPGLedger=" & Rec.Field("ID") & " AND BR.ID=R.IDBBookingRow AND B.ID=BR.IDBBooking", , "ID", 50000)
 
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
         End If
 
         '##GU - summary grouping part
@@ -774,8 +774,8 @@ Partial Public Class BPGLedger
         '##GU - end of summary grouping part
 
         If Not Callback Is Nothing Then
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
-            If Not Callback.Notify(1001, 3, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
+            If Not Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing) Then GoTo 30300
         End If
 
         'drop temp tables
@@ -792,7 +792,7 @@ Partial Public Class BPGLedger
 
 ' This is reached both after success and on error. Balance rows are deleted only when IDBPB is
 ' set. The BPBalance record itself is deleted only when its IDSAFUser is 0. The error message
-' appears only when ReportOK is False, and Notify(1001, 0) ends the progress display.
+' appears only when ReportOK is False, and the enuSAFComplete notify ends the progress display.
 ErrorReport:
         On Error Resume Next
         If Not RecPB Is Nothing Then
@@ -810,11 +810,11 @@ ErrorReport:
         End If
 
         If Not Callback Is Nothing Then
-            Callback.Notify(1001, 3, , Nothing)
+            Callback.Notify(1001, enuSAFNotifies.enuSAFSetStatus, , Nothing)
             If Not ReportOK Then
-                Callback.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError"), 48)
+                Callback.MsgBox(1001, mSAFConnect.Parent.Translate("Mes_ReportError"), SAFMsgBoxStyle.SAFMsgExclamation)
             End If
-            Callback.Notify(1001, 0, , Nothing)
+            Callback.Notify(1001, enuSAFNotifies.enuSAFComplete, , Nothing)
         End If
 
         ' This keeps the success and error paths from running into the cancel handler.

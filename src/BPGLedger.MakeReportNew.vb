@@ -577,7 +577,7 @@ Partial Public Class BPGLedger
         LedgerView = mSAFConnect.Parent.InitObject("SELECT Field as FieldName, IsGrouping, SortNo" & _
             " FROM BPGLedgerView" & _
             " WHERE IDBPGLedger=" & CStr(ID) & _
-            " ORDER BY SortNo", "", "", "", CType(1, SAFRecordSetType))
+            " ORDER BY SortNo", "", "", "", SAFRecordSetType.adOpenStatic)
 
         With LedgerView
             Do While Not .EOF
