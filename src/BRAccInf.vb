@@ -60,7 +60,7 @@ Public Class BRAccInf : Implements ISAFObject
         Dim VObjectName As ISAFObject
         Dim VObject As ISAFObject
         With mData
-            VObjectName = mSAFConnect.Parent.InitObject("SELECT T.SAFType AS RefType FROM GRDocType T, BRAccInf A WHERE A.ID=" & .Field("ID") & " AND T.ID=A.IDGRDocType", "", "", "", SAFRecordSetType.SAFForward)
+            VObjectName = mSAFConnect.Parent.InitObject("SELECT T.SAFType AS RefType FROM GRDocType T WHERE T.ID=" & .Field("IDGRDocType"), "", "", "", SAFRecordSetType.SAFForward)
             If VObjectName.EOF Then GoTo Exit_CheckExtraCondition
             If CStr(VObjectName.Field("RefType")) = CStr(.Field("BookingObject")) Then
                 VObject = mSAFConnect.Parent.InitObject(.Field("BookingObject"), "", "1=0 AND (" & .field("ExtraCondition") & ")", "", SAFRecordSetType.SAFForward)

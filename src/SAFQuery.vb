@@ -1117,7 +1117,7 @@ err_handling:
         _outputOB = Nothing
         _mSAFConnect = Nothing
 
-        Return True
+        Return False
 
     End Function
 
@@ -1917,7 +1917,7 @@ addcond:
 
                             If Len(OutputFrom) > 0 Then
 
-                                If InStr(1, OutputFrom, ",IDSAFUser,") = 0 Then
+                                If InStr(1, "," & OutputFrom, ",IDSAFUser,") = 0 Then
 
                                     If rs2.Fields.Item("IDSAFUser") IsNot Nothing Then
 
@@ -1928,7 +1928,7 @@ addcond:
 
                                 End If
 
-                                If InStr(1, OutputFrom, "," & _info.QueryIDField & ",") = 0 Then
+                                If InStr(1, "," & OutputFrom, "," & _info.QueryIDField & ",") = 0 Then
 
                                     If rs2.Fields.Item(_info.QueryIDField) IsNot Nothing Then
 
@@ -1947,7 +1947,7 @@ addcond:
 
                                         For i = 0 To UBound(.ConstFields)
 
-                                            If InStr(1, OutputFrom, "," & CStr(CType(.ConstFields, Object(,))(i, 0)) & ",") = 0 AndAlso
+                                            If InStr(1, "," & OutputFrom, "," & CStr(CType(.ConstFields, Object(,))(i, 0)) & ",") = 0 AndAlso
                                                     rs2.Fields.Item(CType(.ConstFields, Object(,))(i, 0)) IsNot Nothing Then
 
                                                 psrc &= CStr(CType(.ConstFields, Object(,))(i, 1)) & " AS " & CStr(CType(.ConstFields, Object(,))(i, 0)) & ","
@@ -1964,6 +1964,7 @@ addcond:
                                 psrc = Left(psrc, Len(psrc) - 1)
                                 OutputFrom = Left(OutputFrom, Len(OutputFrom) - 1)
 
+                                On Error GoTo 0
                                 _mSAFConnect.ExecuteSQL("INSERT INTO " & _info.OutputTable & " (" & OutputFrom & ") SELECT " & psrc & " FROM (" & sel & ") X", SQLExecuteEnum.ciSQL_Raw)
 
                             End If

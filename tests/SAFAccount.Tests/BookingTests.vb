@@ -171,12 +171,14 @@ Public Class BookingTests
             o.Field("BookingObject") = "NOSUCHLINK"
             Assert.False(o.Update())
             Assert.Equal("Err_AccInf", ErrorOf(o))
-            ' a new rule's condition is checked on its stored row, also through a link path; a bad one is not stored
+            ' a new rule's condition is checked on its values, saved or not, also through a link path; a bad one is not stored
             Assert.NotNull(h.Add("BRAccInf", "Name", "Positive", "IDGRDocType", 1, "BookingObject", "BDBOOKINGOROW", "ExtraCondition", "Amount > 0"))
             Dim cash As ISAFObject = h.Add("BRAccInf", "Name", "Cash", "IDGRDocType", 1, "BookingObject", "BDBOOKINGOROW", "ExtraCondition", "D_ACCOUNT.Code='1000'")
             Assert.Equal("", CStr(cash.Execute("CheckExtraCondition", Nothing, Id(cash))))
             o = h.Server.NewObject("BRAccInf")
-            o.AddNew() : o.Field("Name") = "Typo" : o.Field("IDGRDocType") = 1 : o.Field("BookingObject") = "BDBOOKINGOROW" : o.Field("ExtraCondition") = "Amountt > 0"
+            o.AddNew() : o.Field("Name") = "New" : o.Field("IDGRDocType") = 1 : o.Field("BookingObject") = "BDBOOKINGOROW" : o.Field("ExtraCondition") = "Amount > 0"
+            Assert.Equal("", CStr(o.Execute("CheckExtraCondition")))
+            o.Field("ExtraCondition") = "Amountt > 0" : o.Field("Name") = "Typo"
             Assert.False(o.Update())
             Assert.Equal("Err_ExtraCondition", ErrorOf(o))
             Assert.Equal(0, CInt(h.Scalar("SELECT COUNT(*) FROM BRAccInf WHERE Name='Typo'")))

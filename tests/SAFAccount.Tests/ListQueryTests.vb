@@ -117,6 +117,10 @@ Public Class ListQueryTests
             Dim big As Integer = List(h, "BIG", "Amount|>|50")
             Assert.Equal("7.5;100", Amounts(h, List(h, "IN", "D_ACCOUNT.Code|In Query|" & big)))
             Assert.Equal("40", Amounts(h, List(h, "NOTIN", "D_ACCOUNT.Code|Not In Query|" & big)))
+            ' a list that cannot run says so and fails
+            Dim cb As New TestCallback
+            Assert.False(CBool(h.Exec("BQList", "MakeQuery", List(h, "BAD", "Amount|>|abc"), "CallBack", cb).ParamsValue("Result")))
+            Assert.StartsWith("Viga päringu arvutamisel", cb.Messages.Single())
         End Using
     End Sub
 
@@ -185,6 +189,10 @@ Public Class ListQueryTests
             Assert.Equal("SQL päringu parameetrit 'Min' ei eksisteeri", cb.Messages.Single())
             h.Exec("BQList", "MakeQuery", List(h, "EMPTY"), "CallBack", cb)
             Assert.Equal("Puudub SQL päring", cb.Messages.Last())
+            ' rows that fail to be written fail the query
+            h.Server.Connect.Run("UPDATE BBooking SET Description = 'Sale' WHERE ID = 1")
+            Dim bad As Integer = CInt(h.Add("BQList", "Code", "DB", "Name", "Dates", "DirectSQL", "SELECT R.IDBBooking, R.Amount FROM BBookingRow R INNER JOIN BBooking B ON B.ID = R.IDBBooking WHERE YEAR(B.Description) > 2000").Field("ID"))
+            Assert.False(CBool(h.Exec("BQList", "MakeQuery", bad).ParamsValue("Result")))
         End Using
     End Sub
 
